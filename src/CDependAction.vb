@@ -33,9 +33,9 @@ Public Class CDependAction
     ''' On failure this only traces. The object is left with no function and not empty, so
     ''' IsExecutable returns False.
     ''' </summary>
-    Public Sub New(ByVal aDepend As LANTAVIA.Libraries.ProcessModel.CProcessDepend, ByVal astrPropName As String, ByVal astrSource As String)
+    Public Sub New(ByVal aDepend As ICS.Libraries.ProcessModel.CProcessDepend, ByVal astrPropName As String, ByVal astrSource As String)
         If Not Resolve(aDepend) Then
-            LANTAVIA.Libraries.EventLog.CTraceLog.TraceError("{0}: dependence of {1} is not a function", astrSource, astrPropName)
+            ICS.Libraries.EventLog.CTraceLog.TraceError("{0}: dependence of {1} is not a function", astrSource, astrPropName)
         End If
     End Sub
 
@@ -58,12 +58,12 @@ Public Class CDependAction
     ''' </summary>
     Private Function Resolve(ByVal aParamClass As CParameterClass) As Boolean
         'empty condition dependency
-        If (aParamClass Is LANTAVIA.Libraries.ProcessModel.CNullDepend.Exemplar) OrElse (aParamClass Is LANTAVIA.Libraries.ProcessModel.CInvalidDepend.Exemplar) Then
+        If (aParamClass Is ICS.Libraries.ProcessModel.CNullDepend.Exemplar) OrElse (aParamClass Is ICS.Libraries.ProcessModel.CInvalidDepend.Exemplar) Then
             Return False
         End If
 
-        Dim depend As LANTAVIA.Libraries.ProcessModel.CProcessDepend = aParamClass.EditDepend
-        If depend Is LANTAVIA.Libraries.ProcessModel.CInvalidDepend.Exemplar Then
+        Dim depend As ICS.Libraries.ProcessModel.CProcessDepend = aParamClass.EditDepend
+        If depend Is ICS.Libraries.ProcessModel.CInvalidDepend.Exemplar Then
             Return False
         End If
 
@@ -74,22 +74,22 @@ Public Class CDependAction
     ''' The null exemplar counts as an empty condition and succeeds, whereas the invalid exemplar
     ''' fails.
     ''' </summary>
-    Private Function Resolve(ByVal aDepend As LANTAVIA.Libraries.ProcessModel.CProcessDepend) As Boolean
+    Private Function Resolve(ByVal aDepend As ICS.Libraries.ProcessModel.CProcessDepend) As Boolean
         'empty condition dependency
-        If aDepend Is LANTAVIA.Libraries.ProcessModel.CNullDepend.Exemplar Then
+        If aDepend Is ICS.Libraries.ProcessModel.CNullDepend.Exemplar Then
             m_bIsEmpty = True
             Return True
         End If
 
         ' The resolved result, not aDepend itself, decides whether a function is present.
-        Dim result As LANTAVIA.Libraries.ProcessModel.CProcessDepend = aDepend.Resolve(Nothing)
-        If result Is LANTAVIA.Libraries.ProcessModel.CInvalidDepend.Exemplar Then
+        Dim result As ICS.Libraries.ProcessModel.CProcessDepend = aDepend.Resolve(Nothing)
+        If result Is ICS.Libraries.ProcessModel.CInvalidDepend.Exemplar Then
             Return False
         End If
         Dim depend As CFunctionDepend = CFunctionDepend.TryCast(result)
         If depend Is Nothing Then
             'may be an empty condition or a const expression
-            If TypeOf result Is LANTAVIA.Libraries.ProcessModel.CConstDepend AndAlso result.ValueIfString = String.Empty Then
+            If TypeOf result Is ICS.Libraries.ProcessModel.CConstDepend AndAlso result.ValueIfString = String.Empty Then
                 m_bIsEmpty = True
                 m_FuncDepend = Nothing
                 Return True
@@ -161,12 +161,12 @@ Public Class CDependAction
     ''' abCalled is set only when the function ran and returned exactly aReturnType. A type mismatch
     ''' returns Nothing. An empty condition returns CProcessValue.Empty with abCalled still False.
     ''' </summary>
-    Public Function ExecuteType(ByVal aReturnType As TypeCode, ByRef abCalled As Boolean) As LANTAVIA.Libraries.ProcessModel.CProcessValue
+    Public Function ExecuteType(ByVal aReturnType As TypeCode, ByRef abCalled As Boolean) As ICS.Libraries.ProcessModel.CProcessValue
         abCalled = False
         If m_bIsEmpty Then
-            Return LANTAVIA.Libraries.ProcessModel.CProcessValue.Empty
+            Return ICS.Libraries.ProcessModel.CProcessValue.Empty
         End If
-        Dim value As LANTAVIA.Libraries.ProcessModel.CProcessValue = m_FuncDepend.Execute(m_strClient, m_Action)
+        Dim value As ICS.Libraries.ProcessModel.CProcessValue = m_FuncDepend.Execute(m_strClient, m_Action)
         If value Is Nothing OrElse value.DataType <> aReturnType Then
             Return Nothing
         End If
@@ -184,7 +184,7 @@ Public Class CDependAction
             Return True
         End If
         Dim bResult As Boolean
-        Dim value As LANTAVIA.Libraries.ProcessModel.CProcessValue = m_FuncDepend.Execute(m_strClient, m_Action)
+        Dim value As ICS.Libraries.ProcessModel.CProcessValue = m_FuncDepend.Execute(m_strClient, m_Action)
         If value Is Nothing OrElse value.DataType <> TypeCode.Boolean Then
             Return False
         End If
@@ -205,7 +205,7 @@ Public Class CDependAction
         If m_bIsEmpty Then
             Return String.Empty
         End If
-        Dim value As LANTAVIA.Libraries.ProcessModel.CProcessValue = m_FuncDepend.Execute(m_strClient, m_Action)
+        Dim value As ICS.Libraries.ProcessModel.CProcessValue = m_FuncDepend.Execute(m_strClient, m_Action)
         If value Is Nothing OrElse value.DataType <> TypeCode.String Then
             Return String.Empty
         End If
@@ -227,7 +227,7 @@ Public Class CDependAction
             Return Nothing
         End If
         Dim objResult As Object
-        Dim value As LANTAVIA.Libraries.ProcessModel.CProcessValue = m_FuncDepend.Execute(m_strClient, m_Action)
+        Dim value As ICS.Libraries.ProcessModel.CProcessValue = m_FuncDepend.Execute(m_strClient, m_Action)
         If value Is Nothing OrElse value.DataType <> TypeCode.Object Then
             Return Nothing
         End If
@@ -242,8 +242,8 @@ Public Class CDependAction
         Return Nothing
     End Function
 
-    Public Function ExecuteConversion(ByVal abRawToDisplay As Boolean, ByVal aValue As LANTAVIA.Libraries.ProcessModel.CProcessValue, ByRef abCalled As Boolean) As String
-        Dim value As LANTAVIA.Libraries.ProcessModel.CProcessValue = m_FuncDepend.ExecuteConversion(abRawToDisplay, aValue)
+    Public Function ExecuteConversion(ByVal abRawToDisplay As Boolean, ByVal aValue As ICS.Libraries.ProcessModel.CProcessValue, ByRef abCalled As Boolean) As String
+        Dim value As ICS.Libraries.ProcessModel.CProcessValue = m_FuncDepend.ExecuteConversion(abRawToDisplay, aValue)
         ' abCalled is always True here.
         abCalled = True
         Return value.ToString()

@@ -17,14 +17,14 @@ Public Class CDeviceDiagnosis
 
     '------------------------------------------------------------------------------
     'Copy construction
-    Public Sub New(ByVal aDiagnosis As CDeviceDiagnosis, ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider)
+    Public Sub New(ByVal aDiagnosis As CDeviceDiagnosis, ByVal aProvider As ICS.Libraries.Core.ICloneProvider)
         ' The dependency is cloned through aProvider. The return type and last result are copied
         ' from aDiagnosis.
         MyBase.New(aDiagnosis, aProvider)
     End Sub
 
     '------------------------------------------------------------------------------
-    Public Sub New(ByVal aDepend As LANTAVIA.Libraries.ProcessModel.CProcessDepend)
+    Public Sub New(ByVal aDepend As ICS.Libraries.ProcessModel.CProcessDepend)
         ' A device diagnosis function must return a String, where the base default would be
         ' Boolean.
         MyBase.New(aDepend, TypeCode.String)

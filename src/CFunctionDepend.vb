@@ -3,16 +3,16 @@ Imports System.Collections.Generic
 Imports Microsoft.VisualBasic
 
 ' Imports the core of LANTAVIA libraries
-Imports LANTAVIA.Libraries.Core
+Imports ICS.Libraries.Core
 
 ' Imports the eventlog of libraries
-Imports LANTAVIA.Libraries.EventLog
+Imports ICS.Libraries.EventLog
 
 ' Imports the object access of LANTAVIA libraries
-Imports LANTAVIA.Libraries.ProcessModel
+Imports ICS.Libraries.ProcessModel
 
 ' Imports the maths parser of LANTAVIA libraries
-Imports LANTAVIA.Libraries.MathParser
+Imports ICS.Libraries.MathParser
 
 Imports MIDETRA.DTM.Model.PrivateFunctions
 Imports PF = MIDETRA.DTM.Model.PrivateFunctions

@@ -18,13 +18,13 @@ Public Class CGlobalValidate
 
     '------------------------------------------------------------------------------
     'Copy construction
-    Public Sub New(ByVal aGlobalValidate As CGlobalValidate, ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider)
+    Public Sub New(ByVal aGlobalValidate As CGlobalValidate, ByVal aProvider As ICS.Libraries.Core.ICloneProvider)
         ' Only the dependency is cloned, through aProvider.
-        m_Depend = LANTAVIA.Libraries.ProcessModel.CCloneDependProvider.SelfCloneOf(aProvider, aGlobalValidate.m_Depend)
+        m_Depend = ICS.Libraries.ProcessModel.CCloneDependProvider.SelfCloneOf(aProvider, aGlobalValidate.m_Depend)
     End Sub
 
     '------------------------------------------------------------------------------
-    Public Sub New(ByVal aDepend As LANTAVIA.Libraries.ProcessModel.CProcessDepend)
+    Public Sub New(ByVal aDepend As ICS.Libraries.ProcessModel.CProcessDepend)
         m_Depend = aDepend
     End Sub
 
@@ -38,8 +38,8 @@ Public Class CGlobalValidate
         ' Stays False when the dependency is invalid or the function is not executable for a
         ' Boolean result.
         Dim bCheck As Boolean = False
-        Dim result As LANTAVIA.Libraries.ProcessModel.CProcessDepend = m_Depend.Resolve(Nothing)
-        If Not result Is LANTAVIA.Libraries.ProcessModel.CInvalidDepend.Exemplar Then
+        Dim result As ICS.Libraries.ProcessModel.CProcessDepend = m_Depend.Resolve(Nothing)
+        If Not result Is ICS.Libraries.ProcessModel.CInvalidDepend.Exemplar Then
             Dim FuncDepend As CFunctionDepend = CFunctionDepend.TryCast(result)
             Dim FuncAction As New CDependAction(FuncDepend, CPrivateFunction.GLOBALCLIENT, aAction)
             If FuncAction.IsExecutable(New TypeCode() {TypeCode.Boolean}) Then
@@ -62,7 +62,7 @@ Public Class CGlobalValidate
 #Region "Members"
 
     '------------------------------------------------------------------------------
-    Private m_Depend As LANTAVIA.Libraries.ProcessModel.CProcessDepend = Nothing
+    Private m_Depend As ICS.Libraries.ProcessModel.CProcessDepend = Nothing
 
 #End Region
 End Class

@@ -5,7 +5,7 @@ Imports MIDETRA.DTM.Model
 Imports MIDETRA.DTM.Model.PrivateFunctions
 Imports MIDETRA.DTM.PrivateFunctions
 Imports TurboDataSet
-Imports LANTAVIA.Libraries.ProcessModel
+Imports ICS.Libraries.ProcessModel
 
 #End Region
 
@@ -85,10 +85,10 @@ Public Class CGroupArgument
     End Property
 
     Public Overrides Function GetObjectFromToken(ByVal a_strToken As String) As Object
-        Dim value As LANTAVIA.Libraries.ProcessModel.CProcessValue = m_Group.GetValueFromTypeKey(a_strToken, "_DIRECTORY")
+        Dim value As ICS.Libraries.ProcessModel.CProcessValue = m_Group.GetValueFromTypeKey(a_strToken, "_DIRECTORY")
         ' The shared Empty value is checked by reference and maps to Nothing. Any other value is
         ' returned as its string.
-        If value Is LANTAVIA.Libraries.ProcessModel.CProcessValue.Empty Then Return Nothing
+        If value Is ICS.Libraries.ProcessModel.CProcessValue.Empty Then Return Nothing
         Return value.ToString()
     End Function
 
@@ -176,8 +176,8 @@ Public Class CGroupParamArgument
     End Property
 
     Public Overrides Function GetObjectFromToken(ByVal a_strToken As String) As Object
-        Dim value As LANTAVIA.Libraries.ProcessModel.CProcessValue = m_Parameter.GetValueFromTypeKey(a_strToken, m_GroupItem.Type)
-        If value Is LANTAVIA.Libraries.ProcessModel.CProcessValue.Empty Then Return Nothing
+        Dim value As ICS.Libraries.ProcessModel.CProcessValue = m_Parameter.GetValueFromTypeKey(a_strToken, m_GroupItem.Type)
+        If value Is ICS.Libraries.ProcessModel.CProcessValue.Empty Then Return Nothing
         Return value.ToString()
     End Function
 
@@ -272,8 +272,8 @@ Public Class CGroupSeparatorArgument
     End Property
 
     Public Overrides Function GetObjectFromToken(ByVal a_strToken As String) As Object
-        Dim value As LANTAVIA.Libraries.ProcessModel.CProcessValue = m_Separator.GetValueFromTypeKey(a_strToken, m_GroupItem.Type)
-        If value Is LANTAVIA.Libraries.ProcessModel.CProcessValue.Empty Then Return Nothing
+        Dim value As ICS.Libraries.ProcessModel.CProcessValue = m_Separator.GetValueFromTypeKey(a_strToken, m_GroupItem.Type)
+        If value Is ICS.Libraries.ProcessModel.CProcessValue.Empty Then Return Nothing
         Return value.ToString()
     End Function
 

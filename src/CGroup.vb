@@ -1,7 +1,7 @@
-Imports LANTAVIA.Libraries.Core
-Imports LANTAVIA.Libraries.EventLog
-Imports LANTAVIA.Libraries.ProcessModel
-Imports LANTAVIA.Libraries.VirtDatabase
+Imports ICS.Libraries.Core
+Imports ICS.Libraries.EventLog
+Imports ICS.Libraries.ProcessModel
+Imports ICS.Libraries.VirtDatabase
 Imports MIDETRA.DTM.Model.PrivateFunctions
 Imports MIDETRA.DTM.PrivateFunctions
 
@@ -19,7 +19,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
     ''' astrType is not used; the key is looked up as a property of this group's dependence
     ''' record.
     ''' </summary>
-    Public Overridable Function GetValueFromTypeKey(ByVal astrKey As String, ByVal astrType As String) As LANTAVIA.Libraries.ProcessModel.CProcessValue Implements IGroupItemAccessor.GetValueFromTypeKey
+    Public Overridable Function GetValueFromTypeKey(ByVal astrKey As String, ByVal astrType As String) As ICS.Libraries.ProcessModel.CProcessValue Implements IGroupItemAccessor.GetValueFromTypeKey
         Return GetPropertyValue(astrKey)
     End Function
 
@@ -62,7 +62,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
 
     End Sub
 
-    Protected Sub New(ByVal aGroup As CGroup, ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider)
+    Protected Sub New(ByVal aGroup As CGroup, ByVal aProvider As ICS.Libraries.Core.ICloneProvider)
         MyBase.New(aGroup)
 
         m_GlobalData = DirectCast(CCloneProxy.SelfCloneOf(aProvider, aGroup.m_GlobalData), IMirrorGlobalData)
@@ -613,7 +613,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
 
 #Region " Initialization "
 
-    Protected Overrides Function Init(ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider) As Boolean
+    Protected Overrides Function Init(ByVal aProvider As ICS.Libraries.Core.ICloneProvider) As Boolean
         If Not MyBase.Init(aProvider) Then Return False
 
         ' The lists are rebuilt because the copy constructor shares them with the source. Keys
@@ -652,7 +652,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
         Return True
     End Function
 
-    Protected Overrides Function Init(ByVal aGroupDesc As LANTAVIA.Libraries.ProcessModel.CProcessGroupDesc) As Boolean
+    Protected Overrides Function Init(ByVal aGroupDesc As ICS.Libraries.ProcessModel.CProcessGroupDesc) As Boolean
         If Not MyBase.Init(aGroupDesc) Then Return False
         ' With a clone provider set, items, separators and load order are not built from the
         ' descriptor.
@@ -694,7 +694,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
         Return lbResult
     End Function
 
-    Protected Overrides ReadOnly Property EventLog() As LANTAVIA.Libraries.EventLog.IEventLog
+    Protected Overrides ReadOnly Property EventLog() As ICS.Libraries.EventLog.IEventLog
         Get
             Return m_GlobalData.Environment.EventLog
         End Get
@@ -1270,7 +1270,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
         End Get
     End Property
 
-    Public ReadOnly Property ParamHistory() As LANTAVIA.Libraries.ProcessModel.IProcessHistory Implements IGroupItemAccessor.ParamHistory
+    Public ReadOnly Property ParamHistory() As ICS.Libraries.ProcessModel.IProcessHistory Implements IGroupItemAccessor.ParamHistory
         Get
             Return m_GlobalData.ParamHistory
         End Get
@@ -1285,8 +1285,8 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
 
     'ntrovis
     ' LANTAVIA.CTRL.Zenvitec5570.c.CWin3270Main.CloneItems geändert
-    Public Function Clone(ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider) As IGroupItemAccessor Implements IGroupItemAccessor.Clone
-        Return DirectCast(CCloneProvider.SelfCloneOf(aProvider, Me), CGroup)
+    Public Function Clone(ByVal aProvider As ICS.Libraries.Core.ICloneProvider) As IGroupItemAccessor Implements IGroupItemAccessor.Clone
+        Return DirectCast(CCloneProxy.SelfCloneOf(aProvider, Me), CGroup)
     End Function
 
 #End Region

@@ -13,10 +13,10 @@ Public Class CGroupDepend
 		m_Group = aGroup
 	End Sub
 
-	Protected Sub New(ByVal aDepend As CGroupDepend, ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider)
+	Protected Sub New(ByVal aDepend As CGroupDepend, ByVal aProvider As ICS.Libraries.Core.ICloneProvider)
 		' The clone constructor takes the group through the provider handed to SelfClone, not
 		' as the source depend's reference.
-		m_Group = CType(LANTAVIA.Libraries.Core.CCloneProvider.SelfCloneOf(aProvider, aDepend.m_Group), CGroup)
+		m_Group = CType(ICS.Libraries.Core.CCloneProxy.SelfCloneOf(aProvider, aDepend.m_Group), CGroup)
 	End Sub
 
 	' Structure change
@@ -28,7 +28,7 @@ Public Class CGroupDepend
 	End Property
 
 	' Access
-	Public Overrides Function SelfClone(ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider) As LANTAVIA.Libraries.Core.ICloneSource
+	Public Overrides Function SelfClone(ByVal aProvider As ICS.Libraries.Core.ICloneProvider) As ICS.Libraries.Core.ICloneSource
 		Return New CGroupDepend(Me, aProvider)
 	End Function
 

@@ -13,14 +13,14 @@ Public Class CGroupItemDepend
 		m_GroupItem = aGroupItem
 	End Sub
 
-	Protected Sub New(ByVal aDepend As CGroupItemDepend, ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider)
+	Protected Sub New(ByVal aDepend As CGroupItemDepend, ByVal aProvider As ICS.Libraries.Core.ICloneProvider)
 		' Derived clone constructors read Accessor and Key from this cloned item, so it must
 		' be set first.
 		m_GroupItem = aDepend.m_GroupItem.Clone(aProvider)
 	End Sub
 
 	' Access
-	Public Overrides Function SelfClone(ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider) As LANTAVIA.Libraries.Core.ICloneSource
+	Public Overrides Function SelfClone(ByVal aProvider As ICS.Libraries.Core.ICloneProvider) As ICS.Libraries.Core.ICloneSource
 		Return New CGroupItemDepend(Me, aProvider)
 	End Function
 

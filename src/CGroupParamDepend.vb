@@ -12,7 +12,7 @@ Public Class CGroupParamDepend
 		m_Parameter = accessor.GetParameter(aGroupItem.Key)
 	End Sub
 
-	Protected Sub New(ByVal aDepend As CGroupParamDepend, ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider)
+	Protected Sub New(ByVal aDepend As CGroupParamDepend, ByVal aProvider As ICS.Libraries.Core.ICloneProvider)
 		MyBase.New(aDepend, aProvider)
 		Dim accessor As IGroupItemAccessor = m_GroupItem.Accessor
 		' The parameter is looked up again through the cloned item's accessor instead of being
@@ -42,7 +42,7 @@ Public Class CGroupParamDepend
 		End Get
 	End Property
 
-	Public Overrides Function SelfClone(ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider) As LANTAVIA.Libraries.Core.ICloneSource
+	Public Overrides Function SelfClone(ByVal aProvider As ICS.Libraries.Core.ICloneProvider) As ICS.Libraries.Core.ICloneSource
 		Return New CGroupParamDepend(Me, aProvider)
 	End Function
 

@@ -1,5 +1,5 @@
-Imports LANTAVIA.Libraries.Core
-Imports LANTAVIA.Libraries.ProcessModel
+Imports ICS.Libraries.Core
+Imports ICS.Libraries.ProcessModel
 ''' <summary>
 ''' Keeps the property and relation text and turns them into a depend only when Create is
 ''' called.

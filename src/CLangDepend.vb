@@ -3,13 +3,13 @@ Imports System
 ' Imports the Zenvitec-View data model
 
 ' Imports the core of LANTAVIA libraries
-Imports LANTAVIA.Libraries.Core
+Imports ICS.Libraries.Core
 
 ' Imports the eventlog of libraries
-Imports LANTAVIA.Libraries.EventLog
+Imports ICS.Libraries.EventLog
 
 ' Imports the process model of LANTAVIA libraries
-Imports LANTAVIA.Libraries.ProcessModel
+Imports ICS.Libraries.ProcessModel
 
 ' --------------------------------------------------------------------------- '
 ' --- Namespace ------------------------------------------------------------ '

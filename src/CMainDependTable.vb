@@ -1,7 +1,7 @@
 Imports System.Collections
 
-Imports LANTAVIA.Libraries.Core
-Imports LANTAVIA.Libraries.ProcessModel
+Imports ICS.Libraries.Core
+Imports ICS.Libraries.ProcessModel
 
 
 ''' <summary>

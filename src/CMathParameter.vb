@@ -1,8 +1,8 @@
-Imports LANTAVIA.Libraries.Core
+Imports ICS.Libraries.Core
 
-Imports LANTAVIA.Libraries.MathParser
+Imports ICS.Libraries.MathParser
 
-Imports LANTAVIA.Libraries.ProcessModel
+Imports ICS.Libraries.ProcessModel
 
 
 ' --------------------------------------------------------------------------- '

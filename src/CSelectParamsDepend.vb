@@ -25,7 +25,7 @@ Public Class CSelectParamsDepend
         MyBase.New(aDepend, aProvider)
         ' The block goes through the clone provider, but the condition is taken from the source as
         ' it is.
-        m_Block = CType(CCloneProvider.SelfCloneOf(aProvider, aDepend.m_Block), CBlock)
+        m_Block = CType(CCloneProxy.SelfCloneOf(aProvider, aDepend.m_Block), CBlock)
         m_Condition = aDepend.m_Condition
     End Sub
 
