@@ -1,0 +1,90 @@
+' Stand-in for the outside library ICS.Libraries.EventLog (not available): the event log contract
+' and CTraceLog, which keeps every trace as an entry in the shared list CTraceLog.Entries (with the
+' IEventLog it was written to, Nothing for the plain forms).
+
+Imports System.Globalization
+
+Namespace ICS.Libraries.EventLog
+
+    ''' <summary>A target of traces. The data model only stores and passes it on.</summary>
+    Public Interface IEventLog
+    End Interface
+
+    Public Class CTraceEntry
+        Public ReadOnly Log As IEventLog
+        Public ReadOnly Kind As CTraceLog.eTraceKind
+        Public ReadOnly Message As String
+
+        Public Sub New(ByVal aLog As IEventLog, ByVal aKind As CTraceLog.eTraceKind, ByVal astrMessage As String)
+            Log = aLog
+            Kind = aKind
+            Message = astrMessage
+        End Sub
+
+        Public Overrides Function ToString() As String
+            Return Kind.ToString() & ": " & Message
+        End Function
+    End Class
+
+    Public NotInheritable Class CTraceLog
+
+        Public Enum eTraceKind
+            Info
+            Warning
+            [Error]
+        End Enum
+
+        ''' <summary>Every trace written, oldest first. Lock it (SyncLock) while reading from several threads.</summary>
+        Public Shared ReadOnly Entries As New List(Of CTraceEntry)
+
+        Private Sub New()
+        End Sub
+
+        Public Shared Sub TraceError(ByVal astrFormat As String, ByVal ParamArray aArgs() As Object)
+            Write(Nothing, eTraceKind.Error, Format(astrFormat, aArgs))
+        End Sub
+
+        Public Shared Sub TraceWarning(ByVal astrFormat As String, ByVal ParamArray aArgs() As Object)
+            Write(Nothing, eTraceKind.Warning, Format(astrFormat, aArgs))
+        End Sub
+
+        Public Shared Sub TraceErrorException(ByVal aException As Exception)
+            Write(Nothing, eTraceKind.Error, ExceptionText(aException))
+        End Sub
+
+        Public Shared Sub TraceCC(ByVal aLog As IEventLog, ByVal astrFormat As String, ByVal ParamArray aArgs() As Object)
+            Write(aLog, eTraceKind.Info, Format(astrFormat, aArgs))
+        End Sub
+
+        Public Shared Sub TraceWarningCC(ByVal aLog As IEventLog, ByVal astrFormat As String, ByVal ParamArray aArgs() As Object)
+            Write(aLog, eTraceKind.Warning, Format(astrFormat, aArgs))
+        End Sub
+
+        Public Shared Sub TraceErrorCC(ByVal aLog As IEventLog, ByVal astrFormat As String, ByVal ParamArray aArgs() As Object)
+            Write(aLog, eTraceKind.Error, Format(astrFormat, aArgs))
+        End Sub
+
+        Public Shared Sub TraceErrorExceptionCC(ByVal aLog As IEventLog, ByVal aException As Exception)
+            Write(aLog, eTraceKind.Error, ExceptionText(aException))
+        End Sub
+
+        ''' <summary>Without arguments the text is taken as it is, so braces in it are kept.</summary>
+        Private Shared Function Format(ByVal astrFormat As String, ByVal aArgs() As Object) As String
+            If aArgs Is Nothing OrElse aArgs.Length = 0 Then Return astrFormat
+            Return String.Format(CultureInfo.InvariantCulture, astrFormat, aArgs)
+        End Function
+
+        Private Shared Function ExceptionText(ByVal aException As Exception) As String
+            If aException Is Nothing Then Return String.Empty
+            Return aException.GetType().FullName & ": " & aException.Message
+        End Function
+
+        Private Shared Sub Write(ByVal aLog As IEventLog, ByVal aKind As eTraceKind, ByVal astrMessage As String)
+            SyncLock Entries
+                Entries.Add(New CTraceEntry(aLog, aKind, astrMessage))
+            End SyncLock
+        End Sub
+
+    End Class
+
+End Namespace
