@@ -147,7 +147,7 @@ Public Class CDependAction
     ''' <summary>
     ''' An empty condition is always executable, whatever return types are asked for.
     ''' </summary>
-    Public Function IsExecutable(ByVal aReturnTypes() As TypeCode) As Boolean
+    Public Function IsExecutable(ByVal ParamArray aReturnTypes() As TypeCode) As Boolean
         If m_bIsEmpty Then
             Return True
         End If
@@ -264,8 +264,8 @@ Public Class CDependAction
     ''' <summary>
     ''' Table searched in order by ToAction, so with a duplicate name the first entry wins.
     ''' </summary>
-    Private Shared m_gFunctions() As TItem = {New TItem("PreEdit", CCallContext.eAction.PreEditAction), _
-                                         New TItem("PostEdit", CCallContext.eAction.PreEditAction), _
+    Private Shared m_gFunctions() As TItem = {New TItem("PreEdit", CCallContext.eAction.acEdit), _
+                                         New TItem("PostEdit", CCallContext.eAction.acEdit), _
                                          New TItem("PreRead", CCallContext.eAction.PreReadAction), _
                                          New TItem("PostRead", CCallContext.eAction.PreReadAction), _
                                          New TItem("PreWrite", CCallContext.eAction.PreWriteAction), _

@@ -406,7 +406,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
         If Not abConfirmPreFunc Then Return True
 
         Dim lbCalled As Boolean = False
-        Return ExecuteBoolAction(lstrPreFunc, CCallContext.eAction.acNone, CPrivateFunction.GLOBALCLIENT, lbCalled)
+        Return ExecuteBoolAction(lstrPreFunc, CCallContext.eAction.NoAction, CPrivateFunction.GLOBALCLIENT, lbCalled)
     End Function
 
     ''' <summary>
@@ -1169,7 +1169,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
         ' The post-action result is ignored. The pre-functions in BuildLoadList only run at
         ' the root, but PostRead and PostWrite run for this group and, with abChilds, every
         ' descendant, parents before children.
-        ExecuteBoolAction(lstrProperty, CCallContext.eAction.acNone, CPrivateFunction.GLOBALCLIENT, lbCalled)
+        ExecuteBoolAction(lstrProperty, CCallContext.eAction.NoAction, CPrivateFunction.GLOBALCLIENT, lbCalled)
         If Not abChilds Then Return
 
         For llngIndex As Integer = 0 To ChildCount - 1

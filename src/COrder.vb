@@ -243,15 +243,15 @@ Public MustInherit Class COrder
 	Public ReadOnly Property CurrentAction() As PrivateFunctions.CCallContext.eAction
 		Get
 			Select Case ValidateType
-				Case eValidateType.voRead : Return PrivateFunctions.CCallContext.eAction.caRead
-				Case eValidateType.voWrite : Return PrivateFunctions.CCallContext.eAction.caExecute
+				Case eValidateType.voRead : Return PrivateFunctions.CCallContext.eAction.PreReadAction
+				Case eValidateType.voWrite : Return PrivateFunctions.CCallContext.eAction.PreWriteAction
 				' Without a validate type the order's own direction decides; neither gives
-				' caNone.
+				' NoAction.
 				Case eValidateType.voNone
-					If IsRead = True Then Return PrivateFunctions.CCallContext.eAction.caRead
-					If IsWrite = True Then Return PrivateFunctions.CCallContext.eAction.caExecute
+					If IsRead = True Then Return PrivateFunctions.CCallContext.eAction.PreReadAction
+					If IsWrite = True Then Return PrivateFunctions.CCallContext.eAction.PreWriteAction
 			End Select
-			Return PrivateFunctions.CCallContext.eAction.caNone
+			Return PrivateFunctions.CCallContext.eAction.NoAction
 		End Get
 	End Property
 

@@ -206,7 +206,7 @@ Public Class CParamValueDepend
 
 #Region "IPrivateFunctionArg Members"
 
-    Public ReadOnly Property FuncArgument() As IFunctionArgumentEx Implements IPrivateFunctionArg.FuncArgument
+    Public ReadOnly Property FuncArgument() As PrivateFunctions.IFunctionArgumentEx Implements IPrivateFunctionArg.FuncArgument
         Get
             Return New CParamArgument(m_ProcessTag)
         End Get

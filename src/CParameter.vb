@@ -654,25 +654,25 @@ Public Class CParameter
         End Get
     End Property
 
-    Public ReadOnly Property IsVisible() As Boolean
+    Public ReadOnly Property IsVisible() As Boolean Implements IGroupItemProperties.IsVisible
         Get
             Return m_ViewProperties.IsVisible
         End Get
     End Property
 
-    Public ReadOnly Property IsLocked() As Boolean
+    Public ReadOnly Property IsLocked() As Boolean Implements IGroupItemProperties.IsLocked
         Get
             Return m_ViewProperties.IsLocked
         End Get
     End Property
 
-    Public Overrides ReadOnly Property IsReadable() As Boolean
+    Public Overrides ReadOnly Property IsReadable() As Boolean Implements IGroupItemProperties.IsReadable
         Get
             Return IsEnabled(m_ViewProperties.Readable, "R")
         End Get
     End Property
 
-    Public Overrides ReadOnly Property IsWriteable() As Boolean
+    Public Overrides ReadOnly Property IsWriteable() As Boolean Implements IGroupItemProperties.IsWriteable
         Get
             Return IsEnabled(m_ViewProperties.Writeable, "W")
         End Get
@@ -781,7 +781,7 @@ Public Class CParameter
         Return paramClass.Parse(astrValue, Me)
     End Function
 
-    Public Overridable ReadOnly Property Label() As String
+    Public Overridable ReadOnly Property Label() As String Implements IGroupItemProperties.Label
         Get
             Return Me.GetPropertyString("Name")
         End Get
@@ -881,7 +881,7 @@ Public Class CParameter
         End Get
     End Property
 
-    Public Overridable Function GetValueFromTypeKey(ByVal astrKey As String, ByVal astrType As String) As ICS.Libraries.ProcessModel.CProcessValue
+    Public Overridable Function GetValueFromTypeKey(ByVal astrKey As String, ByVal astrType As String) As ICS.Libraries.ProcessModel.CProcessValue Implements IGroupItemProperties.GetValueFromTypeKey
         Return GetPropertyValue(astrKey)
     End Function
 

@@ -157,7 +157,7 @@ Public Class CParameterClass
         Dim lConvDepend As CProcessDepend = m_ConvDepend.Resolve(Nothing)
         Dim lConvFunction As CFunctionDepend = CFunctionDepend.TryCast(lConvDepend)
         If lConvFunction Is Nothing Then Return lConvDepend
-        Dim lAction As New CDependAction(lConvFunction, String.Empty, CCallContext.eAction.None)
+        Dim lAction As New CDependAction(lConvFunction, String.Empty, CCallContext.eAction.NoAction)
         If Not lAction.IsExecutable(TypeCode.String) Then Return Nothing
 
         Dim lConverted As Boolean = False

@@ -116,13 +116,13 @@ Public Class CSeparator
     End Function
 
     ' SDC spec:
-    Public ReadOnly Property IsVisible() As Boolean
+    Public ReadOnly Property IsVisible() As Boolean Implements IGroupItemProperties.IsVisible
         Get
             Return m_ViewProperties.IsVisible
         End Get
     End Property
 
-    Public ReadOnly Property IsLocked() As Boolean
+    Public ReadOnly Property IsLocked() As Boolean Implements IGroupItemProperties.IsLocked
         Get
             ' Separators are never locked and are always readable and writable.
             Return False

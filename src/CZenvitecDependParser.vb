@@ -1396,6 +1396,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
         ByVal astrRelation As String) As CProcessDepend
 
         astrRelation = astrRelation.Trim()
+        If (astrRelation = String.Empty) Then Return CNullDepend.Exemplar
         Dim depend As CProcessDepend = CInvalidDepend.Exemplar
         ' A range needs a current parameter. If the range cannot be parsed, the text is tried as a
         ' constant instead.
@@ -1762,8 +1763,8 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
             New TItem(JITDEPEND, AddressOf CreateJitDepend), _
             New TItem(LANGUAGEREF, AddressOf CreateLanguageRef), _
             New TItem(TREEREF, AddressOf CreateTreeRef), _
-            New TItem(FUNCREF, AddressOf CreateFunction), _
             New TItem(MATHFUNCREF, AddressOf CreateMathFunction), _
+            New TItem(FUNCREF, AddressOf CreateFunction), _
             New TItem(VERREF, AddressOf CreateVersionRef), _
             New TItem(STRUCT, AddressOf CreateStructure), _
             New TItem(CONDITIONREF, AddressOf CreateConditionRef), _
@@ -1773,14 +1774,15 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
         Dim itemsForPropTable As TItem() = { _
             New TItem(PARAMVALUE, AddressOf CreateParamValue), _
             New TItem(PARAMCLASS, AddressOf CreateParamClass), _
-            New TItem(CCONTROL, AddressOf CreateControlClass), _
             New TItem(PARAMLISTCLASS, AddressOf CreateParamListClass), _
             New TItem(COMMPARAM, AddressOf CreateCommParam)}
 
         Dim itemsForClassTable As TItem() = { _
             New TItem(CVALUE, AddressOf CreateValueClass), _
             New TItem(CSTRING, AddressOf CreateStringClass), _
-            New TItem(CLIST, AddressOf CreateListClass)}
+            New TItem(CLIST, AddressOf CreateListClass), _
+            New TItem(BITLIST, AddressOf CreateListClass), _
+            New TItem(CCONTROL, AddressOf CreateControlClass)}
 
         Dim itemsForVariantTable As TItem() = { _
             New TItem(VIEWPROPERTY, AddressOf CreateViewProperty), _
