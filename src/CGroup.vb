@@ -767,6 +767,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
                 m_DirProperties.Create()
                 aViewProperties.Add(lvName, m_DirProperties)
             End If
+            lbResult = True
         Catch ex As Exception
             lbResult = False
         End Try

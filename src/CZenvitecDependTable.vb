@@ -83,6 +83,9 @@ Public Class CZenvitecDependTable
         Return True
     End Function
 
+    ''' <summary>Key columns hold plain texts, not relations.</summary>
+    Private Shared ReadOnly m_gKeyColumns As String() = {CZenvitecTable.ID, "SortID", CZenvitecTreeTable.PARENTID, CZenvitecTreeTable.ITEMID, CZenvitecTreeTable.FROMTABLE}
+
     ''' <summary>An empty cell has no depend (CNullDepend).</summary>
     Private Function ParseCells(ByVal aParser As CZenvitecDependParser, ByVal anCol As Integer, ByVal abIsViewProperty As Boolean) As Boolean
         Dim bResult As Boolean = True
@@ -90,7 +93,11 @@ Public Class CZenvitecDependTable
         For nRow As Integer = 0 To RowCount - 1
             Dim strRelation As String = CStr(m_Texts.Rows(nRow)(anCol)).Trim()
             Dim aDepend As CProcessDepend = CNullDepend.Exemplar
-            If strRelation <> String.Empty Then aDepend = aParser.ParseProperty(strColumn, strRelation, abIsViewProperty)
+            If Array.IndexOf(m_gKeyColumns, strColumn) <> -1 Then
+                aDepend = aParser.ParseConst(strRelation)
+            ElseIf strRelation <> String.Empty Then
+                aDepend = aParser.ParseProperty(strColumn, strRelation, abIsViewProperty)
+            End If
             SetDepend(nRow, anCol, aDepend)
             aParser.Context.Failed = (aDepend Is CInvalidDepend.Exemplar)
             bResult = bResult AndAlso (aDepend IsNot CInvalidDepend.Exemplar)
