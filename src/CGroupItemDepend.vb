@@ -25,7 +25,7 @@ Public Class CGroupItemDepend
 	End Function
 
 	Public Sub SetEnabled(ByVal astrProperty As String, ByVal abValue As Boolean) Implements IViewProperty.SetEnabled
-		m_GroupItem.SetEnabled(astrProperty, abValue)
+		DirectCast(m_GroupItem.Accessor, CGroup).SetEnabled(m_GroupItem.Key, astrProperty, abValue)
 	End Sub
 
 End Class

@@ -14,10 +14,8 @@ Public Class CGroupParamDepend
 
 	Protected Sub New(ByVal aDepend As CGroupParamDepend, ByVal aProvider As ICS.Libraries.Core.ICloneProvider)
 		MyBase.New(aDepend, aProvider)
-		Dim accessor As IGroupItemAccessor = m_GroupItem.Accessor
-		' The parameter is looked up again through the cloned item's accessor instead of being
-		' copied from the source depend.
-		m_Parameter = accessor.GetParameter(m_GroupItem.Key)
+		' The provider's clone of the source's parameter (the cloned accessor may not hold it yet).
+		m_Parameter = CType(ICS.Libraries.Core.CCloneProxy.SelfCloneOf(aProvider, aDepend.m_Parameter), CParameter)
 	End Sub
 
 	' Structure change

@@ -30,9 +30,9 @@ Public Class CLanguageTable
     Private m_strLanguageId As String = String.Empty
     Private m_Texts As New Dictionary(Of String, String)
 
+    ''' <summary>Loads the texts of the description's language; when none loads, the open language stays.</summary>
     Public Function Open(ByVal aLangDesc As CLanguageDesc) As Boolean
-        m_Texts.Clear()
-        m_strLanguageId = aLangDesc.LanguageId
+        Dim aTexts As New Dictionary(Of String, String)
         Dim nLoaded As Integer = 0
         For i As Integer = 0 To aLangDesc.TableCount - 1
             Dim strFile As String = aLangDesc.GetTableId(i) & ".xml"
@@ -43,11 +43,14 @@ Public Class CLanguageTable
             If aTable Is Nothing OrElse Not aTable.Columns.Contains(KEY) OrElse Not aTable.Columns.Contains(TEXT) Then Continue For
             For Each aRow As DataRow In aTable.Rows
                 Dim strKey As String = aRow(KEY).ToString()
-                If strKey <> String.Empty AndAlso Not m_Texts.ContainsKey(strKey) Then m_Texts.Add(strKey, aRow(TEXT).ToString())
+                If strKey <> String.Empty AndAlso Not aTexts.ContainsKey(strKey) Then aTexts.Add(strKey, aRow(TEXT).ToString())
             Next
             nLoaded += 1
         Next
-        Return nLoaded > 0
+        If nLoaded = 0 Then Return False
+        m_Texts = aTexts
+        m_strLanguageId = aLangDesc.LanguageId
+        Return True
     End Function
 
     Public ReadOnly Property LanguageId() As String
@@ -62,8 +65,8 @@ Public Class CLanguageTable
 
     ''' <summary>The text of the key, or an empty string for an unknown key.</summary>
     Public Function GetText(ByVal astrKey As String) As String
-        Dim strText As String = String.Empty
-        m_Texts.TryGetValue(astrKey, strText)
+        Dim strText As String = Nothing
+        If Not m_Texts.TryGetValue(astrKey, strText) Then Return String.Empty
         Return strText
     End Function
 

@@ -193,6 +193,7 @@ Public Class CMathDepend
         ' rather than the original's.
         Dim mathVars As New CMathDependVariables(aDepend.m_SourceNames, m_Depends)
         m_MathFunction = aDepend.m_MathFunction.Clone(mathVars)
+        m_SourceNames = aDepend.m_SourceNames
     End Sub
     Protected Overrides Function GetValue(ByVal argValues() As CProcessValue) As CProcessValue
         If m_MathFunction Is Nothing Then Return CProcessValue.Empty

@@ -5,7 +5,7 @@ Public Class [CSDCTransId]
     Inherits CProcessTransId
 
     ''' <summary>
-    ''' An empty key makes the id invalid; see IsValid.
+    ''' With an empty key only a valid mirror id makes the id valid; see IsValid.
     ''' </summary>
     Private m_strServerKey As String = String.Empty
 
@@ -27,7 +27,7 @@ Public Class [CSDCTransId]
     ' --------------------- public methods ---------------------
 
     Public Shared Function Create() As CSDCTransId
-        ' Each call advances the shared counter, even when the invalid id is returned.
+        ' Each call advances the shared counter.
         m_MaxMirrorId += 1
         Dim aTransId As New CSDCTransId(m_MaxMirrorId)
         If aTransId.IsValid Then
@@ -56,8 +56,8 @@ Public Class [CSDCTransId]
 
     Public Overrides ReadOnly Property IsValid() As Boolean
         Get
-            ' Valid only when the base id is valid and a server key is set.
-            If Not MyBase.IsValid OrElse m_strServerKey = String.Empty Then
+            ' Valid when the base id is valid or a server key is set.
+            If Not MyBase.IsValid AndAlso m_strServerKey = String.Empty Then
                 Return False
             End If
             Return True

@@ -194,7 +194,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
         If (Not aParam Is Nothing) Then
             strName = aParam.Name
         End If
-        Return aParser.CreateJitDepend(strName, astrProperty, astrArgs(0))
+        Return aParser.CreateJitDepend(strName, astrProperty, astrArgs(0).Substring(JITDEPEND.Length))
     End Function
 
     Private Shared Function CreateLanguageRef(ByVal aParser As CZenvitecDependParser, _
@@ -343,6 +343,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
         ' The text is read as a property of the current parameter and wrapped so that it is tied
         ' to astrProperty.
         Dim dependProperty As CProcessDepend = aParser.ParseParamProp(aParam, astrArgs(0))
+        If dependProperty Is CInvalidDepend.Exemplar Then Return dependProperty
         Dim dependPropery As New CParamPropDepend(astrProperty, aParam, dependProperty)
         Return dependPropery
     End Function
@@ -363,6 +364,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
         End If
 
         Dim dependClass As CProcessDepend = aParser.ParseParamClass(aParam)
+        If dependClass Is CInvalidDepend.Exemplar Then Return dependClass
         Dim depend As New CParamPropDepend(astrProperty, aParam, dependClass)
         Return depend
     End Function
@@ -1658,6 +1660,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
         End Try
 
         m_Block = Nothing
+        m_Parameter = Nothing
         m_Context.SubParseCompleted(aBlock.Name)
 
         Return depend

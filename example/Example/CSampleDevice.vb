@@ -143,7 +143,9 @@ Public Class CSampleGlobalData
         Return aParameter.SetValue(aValue, abForced)
     End Function
 
+    ''' <summary>An edit whose text the parameter's class refused comes as an empty value and changes nothing.</summary>
     Public Function EditValue(ByVal astrClient As String, ByVal aParameter As CParameter, ByVal aValue As CProcessValue) As Boolean Implements IParameterNotify.EditValue
+        If aValue.IsEmpty Then Return False
         Return aParameter.SetValue(aValue, False)
     End Function
 
@@ -383,6 +385,16 @@ Public Class CSampleDevice
     ''' <summary>The group of a directory in the tree (its tree ID).</summary>
     Public Function GetGroup(ByVal astrId As String) As CGroup
         Return DirectCast(Groups.GetGroup(New CProcessKey(astrId)), CGroup)
+    End Function
+
+    ''' <summary>Switches the model to another language; the texts parsed so far follow it. False when it has no such language.</summary>
+    Public Function OpenLanguage(ByVal astrLanguage As String) As Boolean
+        If Not ModelDatabase.OpenLanguage(astrLanguage) Then Return False
+        Environment.SetLanguageId(ModelDatabase.LanguageId)
+        For Each aText As CLangDepend In Parser.Dependences.LangDependences.Values
+            aText.SetLanguage(ModelDatabase.LanguageTable)
+        Next
+        Return True
     End Function
 
     ''' <summary>Gives each parameter of the device block its default value (in block order, so a default may use an earlier one).</summary>

@@ -181,8 +181,9 @@ Namespace ICS.Libraries.Core
 
         ''' <summary>
         ''' Converts aValue to aType (Empty or Object keep it as it is). Text is read in the
-        ''' invariant culture; integers also as hex with "0x"; a number with a fraction is rounded
-        ''' (half away from zero) when read as an integer. False when null or not convertible.
+        ''' invariant culture; integers also as hex with "0x"; the infinities also as XmlConvert writes
+        ''' them ("INF", "-INF"); a number with a fraction is rounded (half away from zero) when read
+        ''' as an integer. False when null or not convertible.
         ''' </summary>
         Protected Shared Function TryConvert(ByVal aValue As Object, ByVal aType As TypeCode, ByRef aResult As Object) As Boolean
             If aValue Is Nothing OrElse TypeOf aValue Is DBNull Then Return False
@@ -212,6 +213,8 @@ Namespace ICS.Libraries.Core
                     End Select
                     If str.StartsWith("0x", StringComparison.OrdinalIgnoreCase) Then
                         aValue = ULong.Parse(str.Substring(2), NumberStyles.AllowHexSpecifier, inv)
+                    ElseIf str = "INF" OrElse str = "-INF" Then
+                        aValue = Xml.XmlConvert.ToDouble(str)
                     Else
                         aValue = Double.Parse(str, NumberStyles.Float, inv)
                     End If
