@@ -245,6 +245,10 @@ Public Class CZenvitecVerDependTable
         Return OpenTypeOf(DatabaseOf(aModelDatabase), astrType)
     End Function
 
+    Public Function GetName(ByVal anRow As Integer) As String
+        Return GetItemString(anRow, NAME)
+    End Function
+
     ''' <summary>The table name ("Name") of the row with this ID; "" when there is none.</summary>
     Public Function GetNameOfID(ByVal astrId As String) As String
         Dim strName As String = String.Empty

@@ -245,10 +245,6 @@ Public Class CZenvitecMainTable
         Return OpenTypeOf(aDatabase, MAIN)
     End Function
 
-    Public Function GetName(ByVal anRow As Integer) As String
-        Return GetItemString(anRow, NAME)
-    End Function
-
     Public Shared Function IsFunction(ByVal astrKey As String) As Boolean
         Return Array.IndexOf(m_gFunctionKeys, astrKey) <> -1
     End Function
@@ -366,10 +362,6 @@ Public Class CZenvitecFunctionTable
 
     Public Overloads Function Open(ByVal aDatabase As CZenvitecDatabase) As Boolean
         Return OpenTypeOf(aDatabase, [FUNCTION])
-    End Function
-
-    Public Function GetName(ByVal anRow As Integer) As String
-        Return GetItemString(anRow, NAME)
     End Function
 
     Public Function GetFileName(ByVal anRow As Integer) As String

@@ -50,8 +50,6 @@ Namespace Global.MIDETRA.DTM.PrivateFunctions
 
     Public Enum TSeverity
         vSeverity_Info = 0
-        vSeverity_Warning
-        vSeverity_Error
     End Enum
 
     <Flags()> Public Enum TArgumentClass

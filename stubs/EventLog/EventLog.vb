@@ -1,6 +1,5 @@
 ' Stand-in for the outside library ICS.Libraries.EventLog (not available): the event log contract
-' and CTraceLog, which keeps every trace as an entry in the shared list CTraceLog.Entries (with the
-' IEventLog it was written to, Nothing for the plain forms).
+' and CTraceLog, which keeps every trace as an entry in the shared list CTraceLog.Entries.
 
 Imports System.Globalization
 
@@ -11,19 +10,13 @@ Namespace ICS.Libraries.EventLog
     End Interface
 
     Public Class CTraceEntry
-        Public ReadOnly Log As IEventLog
         Public ReadOnly Kind As CTraceLog.eTraceKind
         Public ReadOnly Message As String
 
-        Public Sub New(ByVal aLog As IEventLog, ByVal aKind As CTraceLog.eTraceKind, ByVal astrMessage As String)
-            Log = aLog
+        Public Sub New(ByVal aKind As CTraceLog.eTraceKind, ByVal astrMessage As String)
             Kind = aKind
             Message = astrMessage
         End Sub
-
-        Public Overrides Function ToString() As String
-            Return Kind.ToString() & ": " & Message
-        End Function
     End Class
 
     Public NotInheritable Class CTraceLog
@@ -41,31 +34,31 @@ Namespace ICS.Libraries.EventLog
         End Sub
 
         Public Shared Sub TraceError(ByVal astrFormat As String, ByVal ParamArray aArgs() As Object)
-            Write(Nothing, eTraceKind.Error, Format(astrFormat, aArgs))
+            Write(eTraceKind.Error, Format(astrFormat, aArgs))
         End Sub
 
         Public Shared Sub TraceWarning(ByVal astrFormat As String, ByVal ParamArray aArgs() As Object)
-            Write(Nothing, eTraceKind.Warning, Format(astrFormat, aArgs))
+            Write(eTraceKind.Warning, Format(astrFormat, aArgs))
         End Sub
 
         Public Shared Sub TraceErrorException(ByVal aException As Exception)
-            Write(Nothing, eTraceKind.Error, ExceptionText(aException))
+            Write(eTraceKind.Error, ExceptionText(aException))
         End Sub
 
         Public Shared Sub TraceCC(ByVal aLog As IEventLog, ByVal astrFormat As String, ByVal ParamArray aArgs() As Object)
-            Write(aLog, eTraceKind.Info, Format(astrFormat, aArgs))
+            Write(eTraceKind.Info, Format(astrFormat, aArgs))
         End Sub
 
         Public Shared Sub TraceWarningCC(ByVal aLog As IEventLog, ByVal astrFormat As String, ByVal ParamArray aArgs() As Object)
-            Write(aLog, eTraceKind.Warning, Format(astrFormat, aArgs))
+            Write(eTraceKind.Warning, Format(astrFormat, aArgs))
         End Sub
 
         Public Shared Sub TraceErrorCC(ByVal aLog As IEventLog, ByVal astrFormat As String, ByVal ParamArray aArgs() As Object)
-            Write(aLog, eTraceKind.Error, Format(astrFormat, aArgs))
+            Write(eTraceKind.Error, Format(astrFormat, aArgs))
         End Sub
 
         Public Shared Sub TraceErrorExceptionCC(ByVal aLog As IEventLog, ByVal aException As Exception)
-            Write(aLog, eTraceKind.Error, ExceptionText(aException))
+            Write(eTraceKind.Error, ExceptionText(aException))
         End Sub
 
         ''' <summary>Without arguments the text is taken as it is, so braces in it are kept.</summary>
@@ -79,9 +72,9 @@ Namespace ICS.Libraries.EventLog
             Return aException.GetType().FullName & ": " & aException.Message
         End Function
 
-        Private Shared Sub Write(ByVal aLog As IEventLog, ByVal aKind As eTraceKind, ByVal astrMessage As String)
+        Private Shared Sub Write(ByVal aKind As eTraceKind, ByVal astrMessage As String)
             SyncLock Entries
-                Entries.Add(New CTraceEntry(aLog, aKind, astrMessage))
+                Entries.Add(New CTraceEntry(aKind, astrMessage))
             End SyncLock
         End Sub
 

@@ -13,12 +13,9 @@ Namespace ICS.Libraries.ProcessModel
     Public Class CProcessDepend
         Inherits CClonable
 
-        Private m_Controled As List(Of CProcessDepend) = Nothing
-
         Public Sub New()
         End Sub
 
-        ''' <summary>Copy constructor; the controlled depends are not copied.</summary>
         Protected Sub New(ByVal aDepend As CProcessDepend, ByVal aProvider As ICloneProvider)
         End Sub
 
@@ -102,19 +99,9 @@ Namespace ICS.Libraries.ProcessModel
             End Get
         End Property
 
-        ''' <summary>Registers a depend that is computed from this one; the shared exemplars keep none.</summary>
+        ''' <summary>Tells this depend that aDepend is computed from it; nothing here reads the registrations.</summary>
         Public Sub AddControledDepend(ByVal aDepend As CProcessDepend)
-            If aDepend Is Nothing OrElse Me Is CInvalidDepend.Exemplar OrElse Me Is CNullDepend.Exemplar Then Return
-            If m_Controled Is Nothing Then m_Controled = New List(Of CProcessDepend)
-            If Not m_Controled.Contains(aDepend) Then m_Controled.Add(aDepend)
         End Sub
-
-        Public ReadOnly Property ControledDepends As CProcessDepend()
-            Get
-                If m_Controled Is Nothing Then Return New CProcessDepend() {}
-                Return m_Controled.ToArray()
-            End Get
-        End Property
     End Class
 
     ''' <summary>"Cannot be resolved": the shared Exemplar, valued Empty.</summary>

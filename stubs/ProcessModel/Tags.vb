@@ -243,10 +243,6 @@ Namespace ICS.Libraries.ProcessModel
             m_DeviceValue = aValue
             If abTakeOver Then m_Value = aValue
         End Sub
-
-        Public Overrides Function ToString() As String
-            Return m_strName
-        End Function
     End Class
 
     ''' <summary>The description a tag is made from (see CProcessBlockDesc.GetTagDesc).</summary>

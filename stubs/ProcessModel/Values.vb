@@ -293,7 +293,7 @@ Namespace ICS.Libraries.ProcessModel
     End Class
 
     ''' <summary>
-    ''' The key of a block or group: name, id and text. Key, NameId and ToString are the name, or
+    ''' The key of a block or group: name and id. Key, NameId and ToString are the name, or
     ''' "name|id" with an id; New(NameId) rebuilds the key.
     ''' </summary>
     Public Class CProcessKey
@@ -303,20 +303,17 @@ Namespace ICS.Libraries.ProcessModel
 
         Private ReadOnly m_strName As String
         Private ReadOnly m_strId As String
-        Private ReadOnly m_strText As String
 
         Public Sub New(ByVal astrNameId As String)
             astrNameId = If(astrNameId, String.Empty)
             Dim nSep As Integer = astrNameId.IndexOf(SEPARATOR)
             m_strName = If(nSep = -1, astrNameId, astrNameId.Substring(0, nSep))
             m_strId = If(nSep = -1, String.Empty, astrNameId.Substring(nSep + 1))
-            m_strText = String.Empty
         End Sub
 
         Public Sub New(ByVal astrName As String, ByVal astrId As String, ByVal astrText As String)
             m_strName = If(astrName, String.Empty)
             m_strId = If(astrId, String.Empty)
-            m_strText = If(astrText, String.Empty)
         End Sub
 
         Public ReadOnly Property Name As String
@@ -328,12 +325,6 @@ Namespace ICS.Libraries.ProcessModel
         Public ReadOnly Property Id As String
             Get
                 Return m_strId
-            End Get
-        End Property
-
-        Public ReadOnly Property Text As String
-            Get
-                Return m_strText
             End Get
         End Property
 
@@ -426,10 +417,6 @@ Namespace ICS.Libraries.ProcessModel
                 Return m_eCode = eCode.Device
             End Get
         End Property
-
-        Public Overrides Function ToString() As String
-            Return m_eCode.ToString()
-        End Function
     End Class
 
     ''' <summary>The view attributes of a parameter; the values are the indices of the data model's parameter view properties.</summary>

@@ -4,7 +4,7 @@
 ' Members it offers (rows and columns are 0-based; a missing column gives -1 / "" / Empty):
 '   New(), New(astrTableName As String), New(aTable As DataTable)
 '   Protected Property Table As DataTable           the underlying table (set Nothing = a new empty one)
-'   Property TableName As String                    (Protected Set)
+'   ReadOnly TableName As String
 '   RowCount, ColCount As Integer; ColumnNames As String()
 '   GetColName(anCol) As String; GetColIndex(astrColumn) As Integer
 '   Overridable GetColType(astrColumn) As TypeCode  the DataColumn's type
@@ -43,13 +43,10 @@ Namespace ICS.Libraries.VirtDatabase
             End Set
         End Property
 
-        Public Property TableName As String
+        Public ReadOnly Property TableName As String
             Get
                 Return m_Table.TableName
             End Get
-            Protected Set(ByVal value As String)
-                m_Table.TableName = value
-            End Set
         End Property
 
 #Region " Structure "
