@@ -15,14 +15,6 @@ Public Class FunctionTests
         Return aDevice
     End Function
 
-    Private Shared Function Param(ByVal aDevice As CSampleDevice, ByVal astrId As String) As CParameter
-        Return DirectCast(aDevice.DeviceBlock.GetTag(astrId), CParameter)
-    End Function
-
-    Private Shared Sub SetRaw(ByVal aParam As CParameter, ByVal adValue As Double)
-        aParam.SetValue(New CProcessValue(adValue, aParam.DataType), True)
-    End Sub
-
     ''' <summary>The main table's functions, as the application parses them (its "Name" column).</summary>
     Private Shared Function ParseMainTable(ByVal aDevice As CSampleDevice) As CMainDependTable
         Dim aMainTable As New CZenvitecMainTable()

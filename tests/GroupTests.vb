@@ -10,10 +10,6 @@ Public Class GroupTests
         Return astrNames
     End Function
 
-    Private Shared Function Param(ByVal aDevice As Example.CSampleDevice, ByVal astrName As String) As CParameter
-        Return DirectCast(aDevice.DeviceBlock.GetTag(astrName), CParameter)
-    End Function
-
     ''' <summary>Job 11: the Setup directory, its items and separator, rights per level, state, download order, a &amp;T reference.</summary>
     <Fact>
     Public Sub SetupGroupGivesItsItemsRightsStateLoadOrderAndItemLocks()

@@ -6,14 +6,6 @@ Imports Example
 ''' <summary>Reading parameters from the device stand-in and writing them to it through orders.</summary>
 Public Class OrderTests
 
-    Private Shared Function Param(ByVal aDevice As CSampleDevice, ByVal astrId As String) As CParameter
-        Return DirectCast(aDevice.DeviceBlock.GetTag(astrId), CParameter)
-    End Function
-
-    Private Shared Sub SetRaw(ByVal aParam As CParameter, ByVal adValue As Double)
-        aParam.SetValue(New CProcessValue(adValue, aParam.DataType), True)
-    End Sub
-
     Private Shared Function Tags(ByVal aDevice As CSampleDevice, ByVal ParamArray astrIds() As String) As CProcessTagList
         Dim aTags As New CProcessTagList()
         For Each strId As String In astrIds

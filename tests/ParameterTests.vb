@@ -7,10 +7,6 @@ Imports Example
 ''' <summary>Display, edit, properties, view flags, semantics and selection of the sample device's parameters.</summary>
 Public Class ParameterTests
 
-    Private Shared Function Param(ByVal aDevice As CSampleDevice, ByVal astrId As String) As CParameter
-        Return DirectCast(aDevice.DeviceBlock.GetTag(astrId), CParameter)
-    End Function
-
     Private Shared Function Selected(ByVal aDevice As CSampleDevice, ByVal aCondition As IProcessObjectSelectCondition) As String
         Dim aTags As CProcessTagList = aDevice.DeviceBlock.SelectParameters(aCondition)
         Dim astrNames As New List(Of String)

@@ -1,3 +1,5 @@
+Imports ICS.Libraries.ProcessModel
+Imports MIDETRA.DTM.Model.DataModel
 Imports Example
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -13,4 +15,14 @@ Public Module SampleModel
     Public Function OpenDevice(Optional ByVal astrLanguage As String = "eng", Optional ByVal anUserLevel As Integer = 1) As CSampleDevice
         Return CSampleDevice.Open(ModelPath, astrLanguage, anUserLevel)
     End Function
+
+    ''' <summary>The parameter of the device block with that ID.</summary>
+    Public Function Param(ByVal aDevice As CSampleDevice, ByVal astrId As String) As CParameter
+        Return DirectCast(aDevice.DeviceBlock.GetTag(astrId), CParameter)
+    End Function
+
+    ''' <summary>Sets the parameter's raw value.</summary>
+    Public Sub SetRaw(ByVal aParam As CParameter, ByVal adValue As Double)
+        aParam.SetValue(New CProcessValue(adValue, aParam.DataType), True)
+    End Sub
 End Module
