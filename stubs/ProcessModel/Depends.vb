@@ -104,14 +104,9 @@ Namespace ICS.Libraries.ProcessModel
         End Sub
     End Class
 
-    ''' <summary>"Cannot be resolved": the shared Exemplar, valued Empty.</summary>
-    Public Class CInvalidDepend
+    ''' <summary>The base of the two exemplars: valued Empty, independent, its own clone.</summary>
+    Public MustInherit Class CExemplarDepend
         Inherits CProcessDepend
-
-        Public Shared ReadOnly Exemplar As CProcessDepend = New CInvalidDepend()
-
-        Private Sub New()
-        End Sub
 
         Public Overrides ReadOnly Property IsIndepend As Boolean
             Get
@@ -124,24 +119,24 @@ Namespace ICS.Libraries.ProcessModel
         End Function
     End Class
 
+    ''' <summary>"Cannot be resolved": the shared Exemplar, valued Empty.</summary>
+    Public Class CInvalidDepend
+        Inherits CExemplarDepend
+
+        Public Shared ReadOnly Exemplar As CProcessDepend = New CInvalidDepend()
+
+        Private Sub New()
+        End Sub
+    End Class
+
     ''' <summary>"No dependency": the shared Exemplar, valued Empty ("#NDEF#").</summary>
     Public Class CNullDepend
-        Inherits CProcessDepend
+        Inherits CExemplarDepend
 
         Public Shared ReadOnly Exemplar As CProcessDepend = New CNullDepend()
 
         Private Sub New()
         End Sub
-
-        Public Overrides ReadOnly Property IsIndepend As Boolean
-            Get
-                Return True
-            End Get
-        End Property
-
-        Public Overrides Function SelfClone(ByVal aProvider As ICloneProvider) As ICloneSource
-            Return Me
-        End Function
     End Class
 
     ''' <summary>A constant value (text or any typed value).</summary>
