@@ -85,8 +85,8 @@ Public Class CConditionDepend
     Private m_Table As CZenvitecDependTable = Nothing
     Private m_nCondCol As Integer = -1
     Private m_nValueCol As Integer = -1
-    ''' <summary>The parameter whose property the relation gives; resolved again when the row changes.</summary>
-    Private m_CtrlParam As CParameter = Nothing
+    ''' <summary>The parameters whose property the relation gives; resolved again when the row changes.</summary>
+    Private m_CtrlParams As New List(Of CParameter)
     Private m_nRow As Integer = -1
     Private m_bResolving As Boolean = False
 
@@ -99,7 +99,7 @@ Public Class CConditionDepend
         m_Table = DirectCast(CCloneDependTableProvider.SelfCloneOf(aProvider, aDepend.m_Table), CZenvitecDependTable)
         m_nCondCol = aDepend.m_nCondCol
         m_nValueCol = aDepend.m_nValueCol
-        m_CtrlParam = DirectCast(CCloneProxy.SelfCloneOf(aProvider, aDepend.m_CtrlParam), CParameter)
+        m_CtrlParams = aDepend.m_CtrlParams.ConvertAll(Function(x) DirectCast(CCloneProxy.SelfCloneOf(aProvider, x), CParameter))
         m_nRow = aDepend.m_nRow
     End Sub
 
@@ -125,9 +125,14 @@ Public Class CConditionDepend
             Return False
         End If
         m_strRelation = astrRelation
-        m_CtrlParam = aCtrlParam
+        AddCtrlParam(aCtrlParam)
         Return True
     End Function
+
+    ''' <summary>Adds a parameter whose property the relation gives (the parser shares the depend in its block).</summary>
+    Friend Sub AddCtrlParam(ByVal aCtrlParam As CParameter)
+        If aCtrlParam IsNot Nothing AndAlso Not m_CtrlParams.Contains(aCtrlParam) Then m_CtrlParams.Add(aCtrlParam)
+    End Sub
 
     ''' <summary>The first row whose condition is a non-zero number; -1 when none.</summary>
     Private Function SelectRow() As Integer
@@ -153,24 +158,24 @@ Public Class CConditionDepend
     Protected Overrides Function GetDepend(ByVal aPrecDepend As CProcessDepend) As CProcessDepend
         If m_Table Is Nothing Then Return CInvalidDepend.Exemplar
         RegisterWithParameters()
-        m_nRow = SelectRow()
-        If m_nRow = -1 Then Return CNullDepend.Exemplar
-        Return m_Table.GetDepend(m_nRow, m_nValueCol)
+        Dim nRow As Integer = SelectRow()
+        If nRow = -1 Then Return CNullDepend.Exemplar
+        Return m_Table.GetDepend(nRow, m_nValueCol)
     End Function
 
     ''' <summary>
     ''' Called when a parameter of the conditions is resolved: when another row holds now, the
-    ''' controlled parameter is resolved again. Returns 1 when a row holds, else 0.
+    ''' controlled parameters are resolved again. Returns 1 when a row holds, else 0.
     ''' </summary>
     Private Function ResolveSource() As Integer Implements IViewPropertySource.Resolve
         If m_Table Is Nothing OrElse m_bResolving Then Return 0
         Dim nRow As Integer = SelectRow()
         Dim bChanged As Boolean = (nRow <> m_nRow)
         m_nRow = nRow
-        If bChanged AndAlso m_CtrlParam IsNot Nothing Then
+        If bChanged Then
             m_bResolving = True
             Try
-                m_CtrlParam.Resolve()
+                m_CtrlParams.ForEach(Sub(x) x.Resolve())
             Finally
                 m_bResolving = False
             End Try

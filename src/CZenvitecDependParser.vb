@@ -888,7 +888,10 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
 
         Dim strUniqueKey As String = Me.GetUniqueKey(astrRelation, m_Context.InitialParameter)
         Dim depend As CConditionDepend = m_Dependences.GetConditionDepend(strUniqueKey)
-        If Not depend Is Nothing Then Return depend
+        If Not depend Is Nothing Then
+            depend.AddCtrlParam(aCtrlParam)
+            Return depend
+        End If
 
         depend = New CConditionDepend()
         If Not depend.Parse( _

@@ -56,6 +56,20 @@ Public Class FormulaRangeTests
     End Sub
 
     <Fact>
+    Public Sub RangeFromOtherParametersFollowsThem()
+        Dim aDevice As CSampleDevice = SampleModel.OpenDevice()
+        aDevice.SetDefaults()
+        ' Setpoint: range &2..&3 over the raw limits 100 and 200, shown x 0.1.
+        Dim aSetpoint As CParameter = Param(aDevice.DeviceBlock, "10")
+        Assert.Equal(New String() {"10.0"}, aSetpoint.RangeMinValues)
+        Assert.Equal(New String() {"20.0"}, aSetpoint.RangeMaxValues)
+        Assert.True(Param(aDevice.DeviceBlock, "2").EditValue(CSampleDevice.CLIENT, "5.0", aDevice.GlobalData))
+        Assert.True(Param(aDevice.DeviceBlock, "3").EditValue(CSampleDevice.CLIENT, "15.0", aDevice.GlobalData))
+        Assert.Equal(New String() {"5.0"}, aSetpoint.RangeMinValues)
+        Assert.Equal(New String() {"15.0"}, aSetpoint.RangeMaxValues)
+    End Sub
+
+    <Fact>
     Public Sub OpenBoundsMissingRangesAndUnreadableTextInRangeChecks()
         Dim aBlock As CBlock = SampleModel.OpenDevice().DeviceBlock
         ' Span 0..: no upper bound.

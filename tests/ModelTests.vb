@@ -166,12 +166,14 @@ Public Class ModelTests
     <Fact>
     Public Sub UnitFollowsTheConditionTable()
         Dim aDevice = SampleModel.OpenDevice()
+        aDevice.SetDefaults()
+        ' Unit "&C1.Condition" of 1, 2, 3, 9 and 10: "°F" while the unit list (4) is 1, else "°C".
+        Dim astrIds As String() = {"1", "2", "3", "9", "10"}
+        Assert.All(astrIds, Sub(x) Assert.Equal("°C", SampleModel.Param(aDevice, x).Unit))
+        Assert.True(SampleModel.Param(aDevice, "4").EditValue(CSampleDevice.CLIENT, "Fahrenheit", aDevice.GlobalData))
+        Assert.All(astrIds, Sub(x) Assert.Equal("°F", SampleModel.Param(aDevice, x).Unit))
         Dim aConditions As New CZenvitecConditionTable()
         Assert.True(aConditions.Open(aDevice.ModelDatabase))
-        Dim aUnit As CProcessDepend = aDevice.Parser.JitParse("Unit", aConditions.GetParameterRelation(0))
-        Assert.Equal("°C", aUnit.Value.ToString())
-        DirectCast(aDevice.DeviceBlock.GetTag("4"), CParameter).SetValue(New CProcessValue(1, TypeCode.Int32), True)
-        Assert.Equal("°F", aUnit.Value.ToString())
         Dim nCode As Integer
         Dim aCopy As New CZenvitecTable()
         Assert.True(aCopy.Open(aDevice.ModelDatabase.Database, aConditions.PrepareSourceTable(aDevice.ModelDatabase.Database, "1", nCode)))

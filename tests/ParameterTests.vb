@@ -97,7 +97,7 @@ Public Class ParameterTests
         Assert.False(aTemp.IsVisible)
         Assert.Equal(TParameterFlags.vParFlag_Readable, aTemp.ArgProperties.ParameterFlags)
         Assert.Equal("analogInput", aTemp.Semantic.Kind)
-        Assert.Equal("2,3,4,5,8", Selected(aDevice, CParameter.GetStateCondition("W", "")))
+        Assert.Equal("2,3,4,5,8,10", Selected(aDevice, CParameter.GetStateCondition("W", "")))
     End Sub
 
     <Fact>
@@ -137,8 +137,8 @@ Public Class ParameterTests
         Assert.True(aLow.IsStateSet(""))
         Assert.False(Param(aDevice, "7").IsAction)
         Assert.Equal("1,6,9", Selected(aDevice, CParameter.GetStateCondition("R", "W")))
-        Assert.Equal("2,3,4,5,8", Selected(aDevice, CParameter.GetCompareCondition(CParameter.eCompare.cpOffline, "CW!N")))
-        Assert.Equal("1,2,3,4,5,6,8,9", Selected(aDevice, CParameter.GetCompareCondition(CParameter.eCompare.cpOnline, "R")))
+        Assert.Equal("2,3,4,5,8,10", Selected(aDevice, CParameter.GetCompareCondition(CParameter.eCompare.cpOffline, "CW!N")))
+        Assert.Equal("1,2,3,4,5,6,8,9,10", Selected(aDevice, CParameter.GetCompareCondition(CParameter.eCompare.cpOnline, "R")))
         ' Reading is no offline comparison, and only N may be excluded.
         Assert.Null(CParameter.GetCompareCondition(CParameter.eCompare.cpOffline, "R"))
         Assert.Null(CParameter.GetCompareCondition(CParameter.eCompare.cpOffline, "W!R"))
@@ -155,7 +155,7 @@ Public Class ParameterTests
         ' The unit's semantic row has no value for the domain.
         Assert.Empty(Param(aDevice, "4").Semantic.Domains)
         Assert.Equal("1,4", Selected(aDevice, CParameter.GetSemanticCondition()))
-        Assert.Equal("1,2,3,8,9", Selected(aDevice, New CParameterSelectCondition("Class", "^VALUE$")))
+        Assert.Equal("1,2,3,8,9,10", Selected(aDevice, New CParameterSelectCondition("Class", "^VALUE$")))
         Assert.Equal("1,2", Selected(aDevice, New CParameterSelectCondition("Name", "^[12]$")))
     End Sub
 

@@ -8,7 +8,7 @@ Namespace ICS.Libraries.ProcessModel
 
     ''' <summary>
     ''' Builds the blocks of a block table (one tag per tag description, made by CreateTag and
-    ''' initialised with Init(CProcessTagDesc)), attaches block data to the tags and resolves them
+    ''' initialised with Init(CProcessTagDesc)), attaches block data to the tags, then resolves them
     ''' (ResolveDepend), builds the group tree (Init(CProcessGroupDesc)), and runs orders against
     ''' Device: ConfirmOrder for every tag, the device reads or writes, then OrderCompleted and
     ''' ResponseOrder.
@@ -73,11 +73,12 @@ Namespace ICS.Libraries.ProcessModel
         End Function
 
         ''' <summary>
-        ''' Selects each block in aData, hands every tag its tag data and resolves the tag
-        ''' (ResolveDepend). False when a block or a tag got no data.
+        ''' Selects each block in aData and hands every tag its tag data, then resolves the tags
+        ''' that got it (ResolveDepend). False when a block or a tag got no data.
         ''' </summary>
         Public Function Attach(ByVal aBlocks As CProcessBlockList, ByVal aData As CProcessBlockData) As Boolean
             Dim bResult As Boolean = True
+            Dim aAttached As New List(Of CProcessTag)
             For Each aBlock As CProcessBlock In aBlocks
                 If Not aData.Select(aBlock.Key) Then
                     bResult = False
@@ -89,9 +90,10 @@ Namespace ICS.Libraries.ProcessModel
                         bResult = False
                         Continue For
                     End If
-                    aBlock.Tags(i).Resolve()
+                    aAttached.Add(aBlock.Tags(i))
                 Next
             Next
+            aAttached.ForEach(Sub(aTag) aTag.Resolve())
             Return bResult
         End Function
 

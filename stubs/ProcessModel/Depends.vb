@@ -99,8 +99,8 @@ Namespace ICS.Libraries.ProcessModel
             End Get
         End Property
 
-        ''' <summary>Tells this depend that aDepend is computed from it; nothing here reads the registrations.</summary>
-        Public Sub AddControledDepend(ByVal aDepend As CProcessDepend)
+        ''' <summary>Tells this depend that aDepend is computed from it; a depend on a tag passes this on to its tag.</summary>
+        Public Overridable Sub AddControledDepend(ByVal aDepend As CProcessDepend)
         End Sub
     End Class
 
@@ -189,6 +189,13 @@ Namespace ICS.Libraries.ProcessModel
             If m_ProcessTag Is Nothing Then Return CProcessValue.Empty
             Return m_ProcessTag.Value
         End Function
+
+        ''' <summary>When aDepend is a depend on a tag too, that tag is resolved again whenever this tag's value changes.</summary>
+        Public Overrides Sub AddControledDepend(ByVal aDepend As CProcessDepend)
+            Dim aControled As CProcessTagDepend = TryCast(aDepend, CProcessTagDepend)
+            If m_ProcessTag Is Nothing OrElse aControled Is Nothing OrElse aControled.m_ProcessTag Is Nothing Then Return
+            m_ProcessTag.AddControledTag(aControled.m_ProcessTag)
+        End Sub
 
         Public Overrides ReadOnly Property Name As String
             Get

@@ -25,8 +25,8 @@ Namespace ICS.Libraries.ProcessModel
     ''' <summary>
     ''' A process value of a device: name, data type, value, range, unit, text, state, error code
     ''' and transaction id. The process model calls Init(CProcessTagDesc) when it builds the tag,
-    ''' Resolve (ResolveDepend) when the tag's data is attached, and the order hooks when an order
-    ''' runs.
+    ''' Resolve (ResolveDepend) when the data of all tags is attached, and the order hooks when an
+    ''' order runs. A change of the value resolves the tag again and the tags it controls.
     ''' </summary>
     Public Class CProcessTag
         Inherits CMessageHandler
@@ -46,6 +46,9 @@ Namespace ICS.Libraries.ProcessModel
         Protected m_Text As String = String.Empty
         Protected m_ErrorCode As CProcessTagErrorCode = CProcessTagErrorCode.NoError
         Protected m_TransId As IProcessTransId = Nothing
+        ''' <summary>The tags with a depend computed from this tag (see CProcessTagDepend.AddControledDepend).</summary>
+        Private m_ControledTags As List(Of CProcessTag) = Nothing
+        Private m_bValueChanging As Boolean = False
 
         Public Sub New(ByVal astrName As String, ByVal aTransId As IProcessTransId)
             Me.New(astrName, TypeCode.Empty, Nothing)
@@ -170,8 +173,29 @@ Namespace ICS.Libraries.ProcessModel
             If aValue Is Nothing Then Return False
             If Not abForced AndAlso aValue = m_Value Then Return False
             m_Value = aValue
+            ValueChanged()
             Return True
         End Function
+
+        Friend Sub AddControledTag(ByVal aTag As CProcessTag)
+            If m_ControledTags Is Nothing Then m_ControledTags = New List(Of CProcessTag)
+            If aTag IsNot Me AndAlso Not m_ControledTags.Contains(aTag) Then m_ControledTags.Add(aTag)
+        End Sub
+
+        ''' <summary>Resolves the tag again, then each tag it controls; a change that this brings about for the tag itself is not followed again.</summary>
+        Private Sub ValueChanged()
+            If m_bValueChanging Then Return
+            m_bValueChanging = True
+            Try
+                Resolve()
+                If m_ControledTags Is Nothing Then Return
+                For Each aTag As CProcessTag In m_ControledTags
+                    aTag.Resolve()
+                Next
+            Finally
+                m_bValueChanging = False
+            End Try
+        End Sub
 
         Public Sub ClearError()
             m_ErrorCode = CProcessTagErrorCode.NoError
@@ -241,7 +265,9 @@ Namespace ICS.Libraries.ProcessModel
         Friend Sub SetDeviceValue(ByVal aValue As CProcessValue, ByVal abTakeOver As Boolean)
             If m_DataType <> TypeCode.Empty AndAlso aValue.DataType <> m_DataType Then aValue = New CProcessValue(aValue, m_DataType)
             m_DeviceValue = aValue
-            If abTakeOver Then m_Value = aValue
+            If Not abTakeOver OrElse aValue = m_Value Then Return
+            m_Value = aValue
+            ValueChanged()
         End Sub
     End Class
 
