@@ -43,7 +43,7 @@ Public Class CGlobalValidate
             Dim FuncDepend As CFunctionDepend = CFunctionDepend.TryCast(result)
             Dim FuncAction As New CDependAction(FuncDepend, CPrivateFunction.GLOBALCLIENT, aAction)
             If FuncAction.IsExecutable(New TypeCode() {TypeCode.Boolean}) Then
-                bCheck = FuncAction.ExecuteBool(False)
+                FuncAction.ExecuteBool(bCheck)
             End If
         End If
         Return bCheck

@@ -207,9 +207,9 @@ Public Class CMainParameterTable
 
 
     ' Columns follow m_gTableCols: ID, Name, Default, Range, Class (the type), Edit, Conversion,
-    ' State.
-    Dim row As String() = New String() {anIndex.ToString(), strParamName, strValue, String.Empty, strType, String.Empty, _
-                                        String.Empty, "N"}
+    ' State. Name and State are relations, so they are written as constant strings.
+    Dim row As String() = New String() {anIndex.ToString(), CZenvitecDependParser.MakeConstantString(strParamName), strValue, String.Empty, strType, String.Empty, _
+                                        String.Empty, CZenvitecDependParser.MakeConstantString("N")}
     Return Me.AddRow(row)
   End Function
 

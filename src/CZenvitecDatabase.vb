@@ -22,6 +22,11 @@ Public Class CZenvitecDatabase
         Close()
         Try
             Dim aDataSet As New DataSet()
+            ' The file carries no column types; a SortID orders as the number it is in the model.
+            aDataSet.InferXmlSchema(astrFileName, Nothing)
+            For Each aTable As DataTable In aDataSet.Tables
+                If aTable.Columns.Contains("SortID") Then aTable.Columns("SortID").DataType = GetType(Integer)
+            Next
             aDataSet.ReadXml(astrFileName)
             m_DataSet = aDataSet
             Return True

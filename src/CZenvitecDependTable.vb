@@ -165,10 +165,11 @@ Public Class CZenvitecDependTable
 
 #Region " Values "
 
-    ''' <summary>The cell's value as text; a cell that resolves to no depend gives its source text.</summary>
+    ''' <summary>The cell's value as text; a cell with no depend, or one that resolves to no depend, gives its source text.</summary>
     Public Function GetItem(ByVal anRow As Integer, ByVal anCol As Integer) As String
-        Dim aDepend As CProcessDepend = GetDepend(anRow, anCol).Resolve(Nothing)
-        If aDepend IsNot CInvalidDepend.Exemplar Then Return aDepend.ValueIfString
+        Dim aCell As CProcessDepend = GetDepend(anRow, anCol)
+        Dim aDepend As CProcessDepend = aCell.Resolve(Nothing)
+        If aCell IsNot CNullDepend.Exemplar AndAlso aDepend IsNot CInvalidDepend.Exemplar Then Return aDepend.ValueIfString
         If anRow < 0 OrElse anRow >= m_Texts.Rows.Count OrElse anCol < 0 OrElse anCol >= m_Texts.Columns.Count Then Return String.Empty
         Return CStr(m_Texts.Rows(anRow)(anCol))
     End Function

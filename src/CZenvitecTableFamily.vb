@@ -193,8 +193,10 @@ Public Class CZenvitecJoinedTreeTable
         Dim aDirectory As New CZenvitecDirectoryTable()
         If Not aTree.Open(aDatabase) OrElse Not aDirectory.Open(aDatabase) Then Return False
 
-        [New](JOINEDTREE, aTree.ColumnNames)
-        m_EventLog = aDatabase.EventLog
+        ' The tree's columns keep their types, so SortID orders as a number.
+        Dim aJoined As DataTable = aTree.Data.Clone()
+        aJoined.TableName = JOINEDTREE
+        Attach(aJoined, aDatabase.EventLog)
         AddTable(aTree)
         Dim astrJoined As String() = Array.FindAll(aDirectory.ColumnNames, Function(strColumn As String) strColumn <> ID)
         For Each strColumn As String In astrJoined

@@ -19,6 +19,10 @@ Public Class BlockTests
         Dim aList As New CBlockParameterList(aDevice.Blocks)
         Assert.True(aList.Add(CSampleDevice.DeviceBlockKey.Key, "2"))
         Assert.Equal(New String() {"2"}, aList.ParamNames(CSampleDevice.DeviceBlockKey.Key))
+        ' A generic _MAIN parameter is named by the catalogue and has the state "N".
+        Dim aMain As CParameter = DirectCast(aDevice.Blocks.GetBlock(CMainParameterTable.BlockKey).GetTag("6"), CParameter)
+        Assert.Equal("DEVICE_TAG", aMain.Label)
+        Assert.Equal("N", aMain.GetPropertyString("State"))
     End Sub
 
     ''' <summary>The fixed _MAIN catalogue, the generated _MAINPARAMETER (defaults from the _MAIN table), directory and tree tables.</summary>

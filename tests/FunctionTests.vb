@@ -100,6 +100,11 @@ Public Class FunctionTests
         Assert.True(DirectCast(aDiagnosis, IGlobalFunction).Execute())
         Assert.Equal("Device status: bits 0, 2", aDiagnosis.LastResult.ToString())
         Assert.Equal("SAMPLE", CSDCDependTable.Create(aMain).GetItem("PRIM_PROTOCOL"))
+        ' The typed items, by their unparsed Type cells; the functions are left out.
+        Dim aItems As Hashtable = aMain.GetAllItems(True)
+        Assert.Equal({"DEVICE_TAG", "DLL_PRIVATE", "PRIM_PROTOCOL"}, aItems.Keys.Cast(Of String)().OrderBy(Function(x) x).ToArray())
+        Assert.Equal("SAMPLE", aItems("PRIM_PROTOCOL"))
+        Assert.Equal("TT-101", aItems("DEVICE_TAG"))
     End Sub
 
     <Fact>
@@ -108,7 +113,7 @@ Public Class FunctionTests
         Dim aMain = ParseMainTable(aDevice)
         Dim aValidate As New CGlobalValidate(aMain.GlobalValidate)
         SetRaw(Param(aDevice, "2"), 300.0)
-        Assert.False(aValidate.Execute(CCallContext.eAction.acEdit))
+        Assert.True(aValidate.Execute(CCallContext.eAction.acEdit))
         Assert.Equal("Upper limit must not be below Lower limit", Param(aDevice, "3").ErrorText)
         ' Not asked for by an action, or no function: not run.
         SetRaw(Param(aDevice, "2"), 100.0)

@@ -24,7 +24,7 @@ Public Class GroupTests
         aSetup.UpdateState(False)
         Assert.True(aSetup.IsModified)
         ' Tree order (unit first), not block order; the service view (an action) is no download.
-        Assert.Equal({"4", "2", "3"}, Names(aSetup.BuildLoadList(CGroup.eTransDirection.otDownload, True)))
+        Assert.Equal({"4", "2", "3", "10"}, Names(aSetup.BuildLoadList(CGroup.eTransDirection.otDownload, True)))
         ' The unit list's row Fahrenheit locks the limit items (&T13, &T14).
         Dim aUnit As CParameter = Param(aDevice, "4")
         aUnit.SetValue(New CProcessValue(1, TypeCode.Int32), True)
@@ -40,7 +40,7 @@ Public Class GroupTests
         Assert.False(aSetup.GetItem("15").IsVisible(0))
         Assert.True(aSetup.GetItem("15").IsVisible(1))
         ' An operator may read the setup but write none of it.
-        Assert.Equal({"4", "2", "3"}, Names(aSetup.BuildLoadList(CGroup.eTransDirection.otUpload, True)))
+        Assert.Equal({"4", "2", "3", "10"}, Names(aSetup.BuildLoadList(CGroup.eTransDirection.otUpload, True)))
         Assert.Empty(Names(aSetup.BuildLoadList(CGroup.eTransDirection.otDownload, True)))
         Assert.False(aSetup.IsWriteable(0, False))
         Assert.True(aSetup.IsWriteable(1, False))

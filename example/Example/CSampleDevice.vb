@@ -357,10 +357,11 @@ Public Class CSampleDevice
         aDevice.Parser = New CZenvitecDependParser(aDevice.ModelDatabase, aProvider, aEnvironment.EventLog)
         aProvider.Parser = aDevice.Parser
 
-        ' The block list, the blocks with their parameters, the groups.
+        ' The block list (the device block and the generic _MAIN parameters), the blocks with their parameters, the groups.
         Dim aBlockTable As New CZenvitecBlockTable(aDevice.ModelDatabase)
         aBlockTable.[New]()
         aBlockTable.AddBlockInfo(DeviceBlockKey, DeviceBlockKey.Name)
+        If CMainParameterTable.Create(aDevice.ModelDatabase.Database, New CMainBlockDesc()) IsNot Nothing Then aBlockTable.AddBlockInfo(CMainParameterTable.BlockKey, CMainParameterTable.MAINPARAMETER)
         aDevice.Blocks = aDevice.Model.BuildBlocks(aBlockTable, New CZenvitecBlockDesc(aDevice.ModelDatabase))
         aDevice.Groups = aDevice.Model.BuildGroups(CZenvitecGroupDesc.CreateTree(aDevice.ModelDatabase, aDevice.Parser), aDevice.Blocks)
 

@@ -1,5 +1,6 @@
 ' Stand-in for the outside library ICS.Libraries.EventLog (not available): the event log contract
-' and CTraceLog, which keeps every trace as an entry in the shared list CTraceLog.Entries.
+' and CTraceLog, which keeps every trace as an entry in the shared list CTraceLog.Entries and
+' writes it, one line with its kind, to the standard error stream.
 
 Imports System.Globalization
 
@@ -76,6 +77,7 @@ Namespace ICS.Libraries.EventLog
             SyncLock Entries
                 Entries.Add(New CTraceEntry(aKind, astrMessage))
             End SyncLock
+            Console.Error.WriteLine("[{0}] {1}", aKind, astrMessage)
         End Sub
 
     End Class
