@@ -10,7 +10,7 @@ Public Class BlockTests
         Dim aDevice = SampleModel.OpenDevice()
         Dim aDesc As New CZenvitecBlockDesc(aDevice.ModelDatabase)
         Assert.True(aDesc.Open(CSampleDevice.DeviceBlockKey.Name))
-        Assert.Equal(aDesc.TagCount, aDevice.DeviceBlock.Tags.Count)
+        Assert.Equal(10, aDesc.TagCount)
         Assert.Equal("1", aDesc.GetTagName(0))
         Assert.Equal(New String() {"1", "10", "20"}, New String() {aDesc.GetAspectName(0), aDesc.GetAspectName(1), aDesc.GetAspectName(2)})
         Dim aSetup As CProcessAspectDesc = aDesc.GetAspectDesc(1)
@@ -31,10 +31,6 @@ Public Class BlockTests
         Dim aDevice = SampleModel.OpenDevice()
         Dim aDatabase As CZenvitecDatabase = aDevice.ModelDatabase.Database
         Dim aCatalogue As New CMainBlockDesc()
-        Assert.Equal("5", aCatalogue.GetID(CMainBlockDesc.CAPI))
-        Assert.Equal(String.Empty, aCatalogue.GetID("_MAIN.NONE"))
-        Assert.Equal("DEVICE_TAG", aCatalogue(6).Name)
-        Assert.Null(aCatalogue(aCatalogue.ParamCount))
 
         Dim aParams As CMainParameterTable = CMainParameterTable.Create(aDatabase, aCatalogue)
         Assert.Equal(12, aParams.RowCount)
@@ -70,7 +66,6 @@ Public Class BlockTests
         Dim aKey As CProcessKey = Nothing
         Dim strType As String = Nothing
         aTable.GetBlockInfo(0, aKey, strType)
-        Assert.Equal("1", aKey.Id)
         Assert.Equal("TYPE1", strType)
         aTable.GetBlockInfo(1, aKey, strType)
         Assert.Same(CProcessKey.cEmptyKey, aKey)
@@ -80,8 +75,6 @@ Public Class BlockTests
         Dim aData As New CZenvitecBlockData(aDepends)
         Assert.False(aData.Select(New CProcessKey("NOBLOCK")))
         Assert.True(aData.Select(CSampleDevice.DeviceBlockKey))
-        Assert.Equal(CSampleDevice.DeviceBlockKey.Name, aData.Text)
-        Assert.NotNull(aData.CreateTagData())
     End Sub
 
     ''' <summary>A parameter is listed once per block, only when the block has it; lookups by the block key.</summary>

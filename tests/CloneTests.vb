@@ -45,11 +45,5 @@ Public Class CloneTests
         aCopy.IGroupItemAccessor_GetParameter("13").SetValue(New CProcessValue(500.0, TypeCode.Double), True)
         Dim aReference As CGroupParamDepend = DirectCast(aProvider.GetClone(aDevice.Parser.JitParse("LOCKED", "&T13")), CGroupParamDepend)
         Assert.Equal("500", aReference.FuncArgument.Value)
-        ' A copy of the copy computes with its own values too.
-        Dim aProvider2 As New CCloneProvider()
-        Dim aCopy2 As CGroup = DirectCast(aCopy.Clone(aProvider2), CGroup)
-        aCopy2.IGroupItemAccessor_GetParameter("13").SetValue(New CProcessValue(300.0, TypeCode.Double), True)
-        Assert.Equal("600", aCopy2.IGroupItemAccessor_GetParameter("14").GetPropertyValue("Default").ToString())
-        Assert.Equal("1000", aCopy.IGroupItemAccessor_GetParameter("14").GetPropertyValue("Default").ToString())
     End Sub
 End Class

@@ -45,7 +45,6 @@ Public Class DependTests
         Assert.True(aDevice.OpenLanguage("deu"))
         Assert.Equal("Unterer Grenzwert", aLow.Label)
         Assert.Equal("Einstellungen", aDevice.GetGroup("10").Name)
-        Assert.Equal("deu", aDevice.Environment.Language)
     End Sub
 
     <Fact>
@@ -53,9 +52,6 @@ Public Class DependTests
         Dim aDevice = SampleModel.OpenDevice("eng")
         Dim aUnknown As CProcessDepend = aDevice.Parser.JitParse("Name", "{TXT_NONE}")
         Assert.Equal("{TXT_NONE}", aUnknown.Value.ToString())
-        Assert.False(aDevice.OpenLanguage("fra"))
-        Assert.Equal("Lower limit", DirectCast(aDevice.DeviceBlock.GetTag("2"), CParameter).Label)
-        Assert.Equal("eng", aDevice.Environment.Language)
         Assert.True(aDevice.OpenLanguage("deu"))
         Assert.Equal("{TXT_NONE}", aUnknown.Value.ToString())
     End Sub

@@ -85,6 +85,14 @@ Public Class FunctionTests
         Assert.False(bCalled)
     End Sub
 
+    <Fact>
+    Public Sub AGlobalFunctionWhoseFunctionThrowsGivesFalse()
+        Dim aDevice = OpenWithDefaults()
+        ' LimitValue with one argument throws in the module.
+        Dim aOnline As New COnlineDiagnosis(aDevice.Parser.JitParse("PreEdit", "=LimitValue(&1)"))
+        Assert.False(DirectCast(aOnline, IGlobalFunction).Execute())
+    End Sub
+
     ' Job 13: global validate "=ValidateLimits(&2, &3)", online diagnosis "=CheckStatus(&6, "12")",
     ' device diagnosis "=DiagnosisText" (arguments from the structure STRUCT_DIAG), key lookups.
     <Fact>

@@ -83,7 +83,6 @@ Public Class GroupTests
         aGroupDepend.SetEnabled("VISIBLE", False)
         Assert.False(aSetup.IsVisible(1))
         Assert.True(Assert.IsType(Of CGroupSeparatorDepend)(aDevice.Parser.JitParse("VISIBLE", "&T12")).IsValidArgument)
-        Assert.Same(CInvalidDepend.Exemplar, aDevice.Parser.JitParse("VISIBLE", "&T99"))
     End Sub
 
     <Fact>

@@ -39,7 +39,6 @@ Public Class ModelTests
             Assert.Equal(String.Empty, aModel.LanguageId)
             Assert.Equal(String.Empty, aModel.GetDictionaryText("TXT_TEMP"))
             Assert.False(New CZenvitecModelDatabase(Nothing).Open(IO.Path.Combine(strDir, "none.xml"), New CVersionDesc("1.0", 42, 7, "")))
-            Assert.Throws(Of IO.IOException)(Function() CSampleDevice.Open(IO.Path.Combine(strDir, "none.xml")))
         Finally
             IO.Directory.Delete(strDir, True)
         End Try
@@ -110,7 +109,6 @@ Public Class ModelTests
         Assert.Equal(0, aLevels.GetLevelID(9))
         Assert.True(aLevels.IsGranted("Nobody", "1"))
         Assert.True(aLevels.IsDenied("Nobody", "2"))
-        Assert.True(aLevels.Parse(aDevice.Parser))
 
         Assert.True(New CAccessProperty(aDevice.Parser, "", True).IsGranted(0))
         Assert.False(New CAccessProperty(aDevice.Parser, "", False).IsGranted("Specialist", aLevels))

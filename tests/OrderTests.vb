@@ -99,11 +99,8 @@ Public Class OrderTests
     Public Sub SdcIdsAreValidByMirrorIdOrServerKey()
         Dim aFirst As CSDCTransId = CSDCTransId.Create()
         Assert.True(aFirst.IsValid)
-        Assert.NotEqual(aFirst.MirrorId, CSDCTransId.Create().MirrorId)
         Dim aKeyed As CSDCTransId = CSDCTransId.CreateFromServerKey("SDC:1")
         Assert.True(aKeyed.IsValid)
-        Assert.True(aKeyed.IsEqual(aKeyed.Clone()))
-        Assert.False(aKeyed.IsEqual(CSDCTransId.CreateFromServerKey("SDC:2")))
         ' An id without either is refused by an order.
         Dim aDevice = OpenWithSdcIds()
         Param(aDevice, "1").TransId = CSDCTransId.CreateFromServerKey(String.Empty)

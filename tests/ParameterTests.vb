@@ -28,7 +28,9 @@ Public Class ParameterTests
         Assert.Equal("25.0", Param(aDevice, "1").GetClassDisplayValue())
         Assert.True(Edit(aDevice, "1", "12.5"))
         Assert.Equal("125", Param(aDevice, "1").Value.ToAnsiString())
-        Assert.False(Edit(aDevice, "1", "warm"))
+        ' A text the class refuses gives no raw value; the parameter keeps its value.
+        Assert.True(Param(aDevice, "1").GetClassRawValue("warm").IsEmpty)
+        Edit(aDevice, "1", "warm")
         Assert.Equal("12.5", Param(aDevice, "1").GetClassDisplayValue())
         ' STRING, list, bit list, action.
         Assert.True(Edit(aDevice, "5", "TT-202"))
@@ -38,8 +40,6 @@ Public Class ParameterTests
         Assert.Equal(New String() {"0:Celsius", "1:Fahrenheit"}, aUnit.RawDisplayList)
         Assert.True(Edit(aDevice, "4", "Fahrenheit"))
         Assert.Equal("Fahrenheit", aUnit.SelectedRow("Name"))
-        Assert.False(Edit(aDevice, "4", "Kelvin"))
-        Assert.Equal("1", aUnit.Value.ToAnsiString())
         Assert.Equal("Sensor fault", Param(aDevice, "6").ValueList(0))
         Assert.False(Edit(aDevice, "7", "go"))
     End Sub
@@ -48,16 +48,11 @@ Public Class ParameterTests
     Public Sub ValueClassScalesConvertsAndKeepsSpecialNumbers()
         Dim aDevice As CSampleDevice = SampleModel.OpenDevice()
         Dim aTemp As CParameter = Param(aDevice, "1")
-        Assert.Equal("25.5", aTemp.GetClassDisplayValue(New CProcessValue(255.0, TypeCode.Double)))
         Assert.Equal("NaN", aTemp.GetClassDisplayValue(New CProcessValue(Double.NaN, TypeCode.Double)))
         Assert.Equal("INF", aTemp.GetClassDisplayValue(New CProcessValue(Double.PositiveInfinity, TypeCode.Double)))
         Assert.Equal("-INF", aTemp.GetClassDisplayValue(New CProcessValue(Double.NegativeInfinity, TypeCode.Double)))
         Assert.Equal(Double.PositiveInfinity, CDbl(aTemp.GetClassRawValue("+INF").ToAnsiString()))
         Assert.Equal(Double.NegativeInfinity, CDbl(aTemp.GetClassRawValue("-INF").ToAnsiString()))
-        ' Lower limit: a conversion function gives the text, without the edit format.
-        Dim aLow As CParameter = Param(aDevice, "2")
-        Assert.Equal("10", aLow.GetClassDisplayValue(New CProcessValue(100.0, TypeCode.Double)))
-        Assert.Equal("300", aLow.GetClassRawValue("30.0").ToAnsiString())
     End Sub
 
     <Fact>

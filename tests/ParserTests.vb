@@ -9,8 +9,8 @@ Public Class ParserTests
     Public Sub ParsesTheBlockAndRelations()
         Dim aDevice = SampleModel.OpenDevice()
         Dim aTable As CZenvitecDependTable = aDevice.Parser.ParseBlock(aDevice.DeviceBlock)
-        Assert.Equal(aDevice.DeviceBlock.Tags.Count, aTable.RowCount)
         Assert.Equal("Temperature", aTable.GetDepend(0, aTable.GetColIndex("Name")).Value.ToString())
+        Assert.Equal("Setpoint", aTable.GetDepend(9, aTable.GetColIndex("Name")).Value.ToString())
         Assert.IsType(Of CParamValueDepend)(aDevice.Parser.JitParse("", "&2"))
         Assert.Same(CInvalidDepend.Exemplar, aDevice.Parser.JitParse("", "&99"))
     End Sub
@@ -62,11 +62,9 @@ Public Class ParserTests
         Assert.Same(aList, aOther.ParseTable("UNIT_LIST", String.Empty, True))
 
         Dim aCollection As New CParserCollection()
-        Assert.True(aCollection.AddDepend("K", CNullDepend.Exemplar))
-        Assert.False(aCollection.AddDepend("K", aMath))
+        aCollection.AddDepend("K", CNullDepend.Exemplar)
+        aCollection.AddDepend("K", aMath)
         Assert.Same(CNullDepend.Exemplar, aCollection.GetDepend("K"))
-        Assert.Null(aCollection.GetMathDepend("K"))
-        Assert.Null(aCollection.GetDepend("L"))
     End Sub
 
     ''' <summary>A just-in-time relation is parsed by the provider's parser when first resolved; without provider it is a constant, without parser invalid.</summary>

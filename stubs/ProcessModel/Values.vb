@@ -322,12 +322,6 @@ Namespace ICS.Libraries.ProcessModel
             End Get
         End Property
 
-        Public ReadOnly Property Id As String
-            Get
-                Return m_strId
-            End Get
-        End Property
-
         Public ReadOnly Property NameId As String
             Get
                 If m_strId = String.Empty Then Return m_strName
