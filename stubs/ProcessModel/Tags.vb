@@ -265,9 +265,7 @@ Namespace ICS.Libraries.ProcessModel
         Friend Sub SetDeviceValue(ByVal aValue As CProcessValue, ByVal abTakeOver As Boolean)
             If m_DataType <> TypeCode.Empty AndAlso aValue.DataType <> m_DataType Then aValue = New CProcessValue(aValue, m_DataType)
             m_DeviceValue = aValue
-            If Not abTakeOver OrElse aValue = m_Value Then Return
-            m_Value = aValue
-            ValueChanged()
+            If abTakeOver Then SetValue(aValue, False)
         End Sub
     End Class
 
