@@ -243,8 +243,12 @@ Public Class CDependAction
     End Function
 
     Public Function ExecuteConversion(ByVal abRawToDisplay As Boolean, ByVal aValue As ICS.Libraries.ProcessModel.CProcessValue, ByRef abCalled As Boolean) As String
+        ' An empty condition yields String.Empty with abCalled False, as in ExecuteString.
+        abCalled = False
+        If m_bIsEmpty Then
+            Return String.Empty
+        End If
         Dim value As ICS.Libraries.ProcessModel.CProcessValue = m_FuncDepend.ExecuteConversion(abRawToDisplay, aValue)
-        ' abCalled is always True here.
         abCalled = True
         Return value.ToString()
     End Function

@@ -43,6 +43,8 @@ Partial Public MustInherit Class CExternalControl
             Return False
         End If
 
+        ' An earlier control is closed, which removes its handler.
+        Close()
         m_GuiId = astrGuiId
         m_Control = CType(result, IExternGUIControl)
         ' This handler is wired by hand, so Close must remove it. updateDataEvent is wired through

@@ -68,7 +68,7 @@ Public Class CFunctionDepend
 		Dim nArgsEnd As Integer = astrFunc.LastIndexOf(")"c)
 		' Fails when ")" comes before "(", when only one of the two is present, or when the
 		' text is empty.
-		If nArgsBegin > nArgsEnd OrElse nArgsBegin = -1 AndAlso nArgsEnd <> -1 Then
+		If astrFunc.Length = 0 OrElse nArgsBegin > nArgsEnd OrElse nArgsBegin = -1 AndAlso nArgsEnd <> -1 Then
 			Return False
 		ElseIf nArgsBegin = -1 Then
 			nArgsBegin = astrFunc.Length

@@ -53,8 +53,8 @@ Public Class CGlobalValidate
 
     '------------------------------------------------------------------------------
     Private Function FuncExecute() As Boolean Implements IGlobalFunction.Execute
-        ' The interface entry point always runs the check with PreReadAction.
-        Return Execute(CCallContext.eAction.PreReadAction)
+        ' The interface entry point runs the check as an edit action.
+        Return Execute(CCallContext.eAction.acEdit)
     End Function
 
 

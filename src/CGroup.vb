@@ -141,6 +141,8 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
         ' Empty names come from unknown directions in ConfirmLoad and ResponseLoad; they mean
         ' no action.
         If astrPropName = String.Empty Then Return Nothing
+        ' A group without a dependence record has no actions.
+        If m_Dependences Is Nothing Then Return Nothing
 
         Dim loDepend As CProcessDepend = m_Dependences.GetDepend(astrPropName)
         Dim loBoolAction As New CDependAction(loDepend, astrPropName, Me.Name)
@@ -584,6 +586,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
     ' siehe Kommentar unter IsControl
     'LANTAVIA.CTRL.Zenvitec5570.c.CWin3270Main.GetCommandPromptText übernommen
     Protected Function GetStringDepend(ByVal aName As String) As String
+        If m_Dependences Is Nothing Then Return String.Empty
         Dim depend As CProcessDepend = m_Dependences.GetDepend(aName)
         depend = depend.Resolve(Nothing)
         ' Returns an empty string when the dependence resolves to Nothing.
@@ -598,6 +601,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
     'ntrovis5
     'LANTAVIA.CTRL.Zenvitec5570.c.CWin3270Main.GetCommandFunc übernommen
     Protected Function GetExternalControlDepend(ByVal aName As String) As CFunctionDepend
+        If m_Dependences Is Nothing Then Return Nothing
         Dim depend As CProcessDepend = m_Dependences.GetDepend(aName)
         Dim BoolAction As New CDependAction(depend, aName, Me.Name)
         ' Returns a function only when the dependence is executable; it is attached as an
@@ -1038,6 +1042,8 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
             If loGroupItem.Type = "_PARAMETER" Then
                 If loGroupItem.IsVisible(Environment.UserLevel) OrElse aIncludeInvisibleParameter Then
                     loParameter = GetParameter(loGroupItem)
+                    ' An item whose parameter is in none of the group's blocks adds no state.
+                    If loParameter Is Nothing Then Continue For
 
                     If loParameter.IsModified Then
                         m_State = m_State Or eState.gsModified

@@ -74,6 +74,9 @@ Public Class CMainDependTable
 	' Access
 	Public ReadOnly Property PrimProtocol() As String
 		Get
+			If m_nPrimProtocol = -1 Then
+				Return String.Empty
+			End If
 			Dim depend As CProcessDepend = GetDepend(m_nPrimProtocol, m_nValueCol)
 			Return depend.Value.ToString()
 		End Get

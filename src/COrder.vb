@@ -51,17 +51,16 @@ Public MustInherit Class COrder
 	End Sub
 
 	Public Sub New(ByVal nTagCount As Integer)
-		' VB takes the upper bound, so nTagCount = 4 gives 5 slots and Add accepts 5 tags.
-		m_TransIds = New IProcessTransId(nTagCount) {}
-		m_Values = New CProcessValue(nTagCount) {}
+		' VB takes the upper bound, so nTagCount = 4 gives the slots 0 to 3.
+		m_TransIds = New IProcessTransId(nTagCount - 1) {}
+		m_Values = New CProcessValue(nTagCount - 1) {}
 	End Sub
 
 	Protected Sub New(ByVal aOrder As COrder)
 		MyBase.New(aOrder)
-		' Only the sizes are taken from aOrder; no entries are copied, and a source length of
-		' 5 gives 6 slots.
-		m_TransIds = New IProcessTransId(aOrder.m_TransIds.Length) {}
-		m_Values = New CProcessValue(aOrder.m_Values.Length) {}
+		' Only the sizes are taken from aOrder; no entries are copied.
+		m_TransIds = New IProcessTransId(aOrder.m_TransIds.Length - 1) {}
+		m_Values = New CProcessValue(aOrder.m_Values.Length - 1) {}
 	End Sub
 
 	Private Function Add(ByVal aParam As CProcessTag, ByVal aValue As CProcessValue, ByVal abIsDiagnostic As Boolean) As Boolean
@@ -338,6 +337,17 @@ Public MustInherit Class COrder
 		For lnIndex As Integer = lIndex To m_nCount - 2
 			m_TransIds(lnIndex) = m_TransIds(lnIndex + 1)
 			m_Values(lnIndex) = m_Values(lnIndex + 1)
+		Next
+		' The diagnostic and optional slots follow: the removed one is dropped, later ones move down.
+		For Each aSlots As ArrayList In New ArrayList() {m_Diagnostics, m_Optionals}
+			If aSlots Is Nothing Then Continue For
+			For i As Integer = aSlots.Count - 1 To 0 Step -1
+				If CInt(aSlots(i)) = lIndex Then
+					aSlots.RemoveAt(i)
+				ElseIf CInt(aSlots(i)) > lIndex Then
+					aSlots(i) = CInt(aSlots(i)) - 1
+				End If
+			Next
 		Next
 		m_nCount -= 1
 		Return True

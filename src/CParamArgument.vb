@@ -233,9 +233,12 @@ Public Class CParamArgument
             Return m_IconIndex
         End Get
         Set(ByVal Value As Integer)
-            ' Only a value that differs from the parameter's stored icon becomes pending.
+            ' Only a value that differs from the parameter's stored icon becomes pending; its own
+            ' value clears a pending one.
             If m_Parameter.ValueIconIndex <> Value Then
                 m_IconIndex = Value
+            Else
+                m_IconIndex = INVALIDICON
             End If
         End Set
     End Property

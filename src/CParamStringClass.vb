@@ -113,8 +113,9 @@ Public Class CParamValueClass
             dblRaw /= dblFactor
         End If
 
-        ' The result keeps the input's data type.
-        Return New CProcessValue(dblRaw, aValue.DataType)
+        ' A number scaled for display keeps its fraction; otherwise the result keeps the input's
+        ' data type.
+        Return New CProcessValue(dblRaw, If(abRawToDisplay AndAlso Not aValue.IsString, TypeCode.Double, aValue.DataType))
     End Function
 
     Protected Function DoConversion(ByVal aValue As CProcessValue, _

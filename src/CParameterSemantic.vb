@@ -180,7 +180,7 @@ Public Class CParameterSemantic
       ' The domain must match exactly, case included. An unknown domain, or one with no stored
       ' value, yields an empty string.
       Dim nPos As Integer = Array.IndexOf(Of String)(m_strDomains, astrDomain)
-      If nPos = -1 Then Return String.Empty
+      If nPos = -1 OrElse nPos >= m_strDomainValues.Length Then Return String.Empty
       Return m_strDomainValues(nPos)
     End Get
   End Property

@@ -30,12 +30,12 @@ Public Class CPrivateFunction
 
         Dim aFuncArguments() As MIDETRA.DTM.Model.PrivateFunctions.IFunctionArgumentEx = AttachArgs(aFuncArgs, aEnvironment)
         Dim vecRetVal As CProcessValue = MyBase.Execute(aFuncArguments, aEnvironment, aReturnTypes)
-
-        ' Compared by reference with Empty. On that result no detach runs and anNotifyEvent
-        ' keeps its input value.
-        If vecRetVal Is CProcessValue.Empty Then Return CProcessValue.Empty
-        ' Overwrites anNotifyEvent, whereas Update ORs into it.
+        ' Overwrites anNotifyEvent, whereas Update ORs into it. The arguments are detached
+        ' whatever the call gave.
         anNotifyEvent = DetachArgs(astrClient, aFuncArguments)
+
+        ' Compared by reference with Empty.
+        If vecRetVal Is CProcessValue.Empty Then Return CProcessValue.Empty
 
         Return vecRetVal
     End Function
@@ -71,8 +71,9 @@ Public Class CPrivateFunction
     Public Shared Function DetachArgs(ByVal astrClient As String, ByVal aFuncArgs() As MIDETRA.DTM.Model.PrivateFunctions.IFunctionArgumentEx) As IFunctionNotify.ftEvent
         Dim nNotifyEvent As IFunctionNotify.ftEvent = 0
 
-        ' aFuncArgs must not be Nothing. Events from all arguments are OR-ed, so 1 and 4 give
-        ' 5.
+        ' Nothing (no arguments were attached) gives no events. Events from all arguments are
+        ' OR-ed, so 1 and 4 give 5.
+        If aFuncArgs Is Nothing Then Return nNotifyEvent
         For nIndex As Integer = 0 To aFuncArgs.Length - 1
             nNotifyEvent = nNotifyEvent Or aFuncArgs(nIndex).Detach(astrClient)
         Next

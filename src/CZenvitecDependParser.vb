@@ -58,7 +58,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
     ''' A lookup table with its match rule (exact or prefix) and the creator used when no key
     ''' matches.
     ''' </summary>
-    Private Structure TTable
+    Private Class TTable
         Public m_strType As String
         Public m_Items As TItem()
         Public m_pCreateDefault As CreatorDelegate
@@ -74,7 +74,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
             m_pCreateDefault = pDefault
             m_pCompare = pCompare
         End Sub
-    End Structure
+    End Class
 
 #End Region
 
@@ -468,7 +468,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
                 Return Nothing
             End If
 
-            Dim block As CBlock = CType(aGroup.Blocks.GetBlock(m_DevBlockName), CBlock)
+            Dim block As CBlock = CType(aGroup.Blocks.GetBlock(New CProcessKey(astrName)), CBlock)
             If (block Is Nothing) Then
                 Dim strError As String = _
                     String.Format("block {0} not found in group {1}", _
@@ -1814,11 +1814,8 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
         m_gVariantTable = New TTable([VARIANT], itemsForVariantTable, _
             AddressOf CZenvitecDependParser.CreateInvalid, AddressOf CZenvitecDependParser.CompareEqual)
 
-        ' TTable is a structure, so this array holds copies of the four tables. Assigning
-        ' m_gMapTables(i).m_Items in AddCreators replaces the array only in the copy stored here.
-        ' GetCreator is passed m_gBasicTable and the other fields, so appended items are not seen
-        ' there. A creator replaced in place is seen by both, because both copies share the same
-        ' item array.
+        ' TTable is a class, so this array holds the four tables themselves. Items that
+        ' AddCreators appends or replaces are seen by GetCreator through the fields.
         m_gMapTables = New TTable() {m_gBasicTable, _
             m_gPropTable, m_gClassTable, m_gVariantTable}
 

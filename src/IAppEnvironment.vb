@@ -316,8 +316,8 @@ Public Class CArgProperties
   End Function
 
   Public Shared Function IsInvalid(ByVal aProperties As CArgProperties) As Boolean
-    If aProperties IsNot Nothing AndAlso aProperties.Invalid = False Then Return False
-    Return True
+    If aProperties IsNot Nothing AndAlso aProperties.Invalid = True Then Return True
+    Return False
   End Function
 
   ''' <summary>

@@ -32,6 +32,11 @@ Public Class FunctionTests
         Assert.True(aHigh.DoPostEdit(CSampleDevice.CLIENT))
         Assert.Equal("100", aHigh.Value.ToString())
         Assert.Equal(IFunctionNotify.ftEvent.Value, aDevice.GlobalData.LastFunctionEvent)
+        ' An icon set back to the parameter's own is no change on detach.
+        Dim aArg As New CParamArgument(aHigh)
+        aArg.IconIndex = aHigh.ValueIconIndex + 1
+        aArg.IconIndex = aHigh.ValueIconIndex
+        Assert.Equal(CType(0, IFunctionNotify.ftEvent), aArg.Detach(CSampleDevice.CLIENT))
     End Sub
 
     <Fact>
@@ -83,6 +88,11 @@ Public Class FunctionTests
         Dim bCalled As Boolean = True
         Assert.False(aAction.ExecuteBool(bCalled))
         Assert.False(bCalled)
+        ' An empty function text, an argument that gives no function argument, an empty conversion.
+        Assert.False(New CFunctionDepend(aDevice.GlobalData).Parse(aDevice.Parser, Param(aDevice, "1"), String.Empty, "PreEdit", TypeCode.Boolean))
+        Dim nEvent As IFunctionNotify.ftEvent = 0
+        Assert.False(MIDETRA.DTM.Model.DataModel.CPrivateFunction.Update(Function(aArgs, aEnvironment) True, CSampleDevice.CLIENT, {New CStructDepend()}, aDevice.Environment, nEvent))
+        Assert.Equal(String.Empty, New CDependAction(CNullDepend.Exemplar, "Conversion", "1").ExecuteConversion(True, New CProcessValue(1.0, TypeCode.Double), bCalled))
     End Sub
 
     <Fact>
@@ -101,6 +111,9 @@ Public Class FunctionTests
         SetRaw(Param(aDevice, "6"), 5)
         Dim aMain = ParseMainTable(aDevice)
         Assert.True(New CGlobalValidate(aMain.GlobalValidate).Execute(CCallContext.eAction.acEdit))
+        ' Through the interface the cross check runs as an edit too.
+        Assert.True(DirectCast(New CGlobalValidate(aMain.GlobalValidate), IGlobalFunction).Execute())
+        Assert.Equal(TCurrentAction.vAction_Edit, aDevice.Environment.CurrentAction)
         Dim aOnline As New COnlineDiagnosis(aMain.OnlineDiagnosis)
         Assert.True(DirectCast(aOnline, IGlobalFunction).Execute())
         Assert.Equal("False", aOnline.LastResult.ToString())
@@ -128,6 +141,14 @@ Public Class FunctionTests
         Assert.False(aValidate.Execute(CCallContext.eAction.NoAction))
         Assert.False(New CGlobalValidate(CInvalidDepend.Exemplar).Execute(CCallContext.eAction.acEdit))
         Assert.False(DirectCast(New COnlineDiagnosis(CInvalidDepend.Exemplar), IGlobalFunction).Execute())
+        ' A main table without a primary protocol gives none.
+        Dim aTable As New CZenvitecTable()
+        aTable.[New]("MAIN_NOPROTOCOL", New String() {"Type", "Name"})
+        aTable.AddRow(New String() {"GLOBAL_VALIDATE", "=ValidateLimits(&2, &3)"})
+        aDevice.ModelDatabase.Database.AddTable(aTable)
+        Dim aNoProtocol As New CZenvitecMainTable()
+        Assert.True(aNoProtocol.Open(aDevice.Parser.Database, "MAIN_NOPROTOCOL"))
+        Assert.Equal(String.Empty, CMainDependTable.Create(aDevice.Parser.ParseTable(aNoProtocol, "Name", False), aNoProtocol).PrimProtocol)
         ' DEVICE_TAG is "&5": its value, a number only when it is one.
         Dim aKeys = CSDCDependTable.Create(aMain)
         Dim nValue As Integer = 7

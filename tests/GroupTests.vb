@@ -1,5 +1,6 @@
 Imports ICS.Libraries.ProcessModel
 Imports MIDETRA.DTM.Model.DataModel
+Imports Example
 
 Public Class GroupTests
     Friend Shared Function Names(ByVal aTags As CProcessTagList) As String()
@@ -72,6 +73,17 @@ Public Class GroupTests
         aDevice.Execute(aProcess.BuildLoadList(CGroup.eTransDirection.otUpload, True), False)
         aProcess.UpdateState(False)
         Assert.True(aProcess.IsInvalid)
+    End Sub
+
+    <Fact>
+    Public Sub AGroupWithoutBlocksOrDependencesHasNoStateNorActionsUntilPrepared()
+        Dim aDevice = SampleModel.OpenDevice()
+        Dim aGroups As CProcessGroupList = aDevice.Model.BuildGroups(CZenvitecGroupDesc.CreateTree(aDevice.ModelDatabase, aDevice.Parser), New CProcessBlockList())
+        Dim aSetup As CGroup = DirectCast(aGroups.GetGroup(New CProcessKey("10")), CGroup)
+        Assert.False(aSetup.DoPreEdit(CSampleDevice.CLIENT))
+        aSetup.UpdateState(True)
+        Assert.False(aSetup.IsModified)
+        Assert.True(aSetup.PrepareInit(aDevice.Parser.ParseGroups(), aDevice.Parser.ParseGroups(), aDevice.Parser.ParseGroups(), aDevice.Parser.ParseSeparators(), New Collections.Hashtable()))
     End Sub
 
     <Fact>

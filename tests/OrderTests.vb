@@ -96,6 +96,19 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub RemovingATagMovesTheOptionalSlotsAfterIt()
+        Dim aDevice = OpenWithSdcIds()
+        Dim aOrder As New CSampleOrder(3)
+        For Each strId As String In {"2", "3", "4"}
+            aOrder.Append(Param(aDevice, strId))
+        Next
+        aOrder.SetOptionalValue(2)
+        Assert.True(aOrder.RemoveTag(Param(aDevice, "2")))
+        Assert.True(aOrder.IsOptionalValue(1))
+        Assert.False(aOrder.IsOptionalValue(2))
+    End Sub
+
+    <Fact>
     Public Sub SdcIdsAreValidByMirrorIdOrServerKey()
         Dim aFirst As CSDCTransId = CSDCTransId.Create()
         Assert.True(aFirst.IsValid)

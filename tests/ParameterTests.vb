@@ -51,6 +51,8 @@ Public Class ParameterTests
         Assert.Equal("NaN", aTemp.GetClassDisplayValue(New CProcessValue(Double.NaN, TypeCode.Double)))
         Assert.Equal("INF", aTemp.GetClassDisplayValue(New CProcessValue(Double.PositiveInfinity, TypeCode.Double)))
         Assert.Equal("-INF", aTemp.GetClassDisplayValue(New CProcessValue(Double.NegativeInfinity, TypeCode.Double)))
+        ' An integer raw value keeps the fraction of its scaled display.
+        Assert.Equal("25.5", aTemp.GetClassDisplayValue(New CProcessValue(255, TypeCode.Int32)))
         Assert.Equal(Double.PositiveInfinity, CDbl(aTemp.GetClassRawValue("+INF").ToAnsiString()))
         Assert.Equal(Double.NegativeInfinity, CDbl(aTemp.GetClassRawValue("-INF").ToAnsiString()))
     End Sub
@@ -121,6 +123,7 @@ Public Class ParameterTests
         Assert.True(Edit(aDevice, "1", "150.0"))
         Assert.True(aTemp.IsInvalid)
         Assert.True(aTemp.ArgProperties.Invalid)
+        Assert.False(CArgProperties.IsInvalid(Nothing))
     End Sub
 
     <Fact>

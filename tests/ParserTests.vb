@@ -28,7 +28,23 @@ Public Class ParserTests
             Assert.Same(CInvalidDepend.Exemplar, aParser.JitParse("", strRelation))
         Next
         Assert.Null(aParser.ParseTable("NOTABLE", String.Empty, False))
+        ' A creator that a derived parser adds for its own prefix is found.
+        Assert.Equal("x", New CHostParser(SampleModel.OpenDevice().ModelDatabase).ParseProperty("Default", "%HOSTx").Value.ToString())
     End Sub
+
+    ''' <summary>A host's parser with a creator of its own.</summary>
+    Private Class CHostParser
+        Inherits CZenvitecDependParser
+
+        Public Sub New(ByVal aModelDatabase As CZenvitecModelDatabase)
+            MyBase.New(aModelDatabase, Nothing)
+            AddCreators(BASIC, {New TItem("%HOST", AddressOf CreateHost)})
+        End Sub
+
+        Private Shared Function CreateHost(ByVal aParser As CZenvitecDependParser, ByVal astrArgs As String(), ByVal aParam As CParameter, ByVal astrProperty As String, ByVal aDependences As CProcessDepend()) As CProcessDepend
+            Return New CConstDepend(astrArgs(0).Substring(5))
+        End Function
+    End Class
 
     ''' <summary>A block cell naming no property, or the class of a parameter without one, is invalid.</summary>
     <Fact>
