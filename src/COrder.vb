@@ -339,7 +339,7 @@ Public MustInherit Class COrder
 			m_Values(lnIndex) = m_Values(lnIndex + 1)
 		Next
 		' The diagnostic and optional slots follow: the removed one is dropped, later ones move down.
-		For Each aSlots As ArrayList In New ArrayList() {m_Diagnostics, m_Optionals}
+		For Each aSlots As ArrayList In {m_Diagnostics, m_Optionals}
 			If aSlots Is Nothing Then Continue For
 			For i As Integer = aSlots.Count - 1 To 0 Step -1
 				If CInt(aSlots(i)) = lIndex Then
