@@ -83,7 +83,8 @@ Public Class GroupTests
         Assert.False(aSetup.DoPreEdit(CSampleDevice.CLIENT))
         aSetup.UpdateState(True)
         Assert.False(aSetup.IsModified)
-        Assert.True(aSetup.PrepareInit(aDevice.Parser.ParseGroups(), aDevice.Parser.ParseGroups(), aDevice.Parser.ParseGroups(), aDevice.Parser.ParseSeparators(), New Collections.Hashtable()))
+        Dim aGroupDepends As CZenvitecDependTable = aDevice.Parser.ParseGroups()
+        Assert.True(aSetup.PrepareInit(aGroupDepends, aGroupDepends, aGroupDepends, aDevice.Parser.ParseSeparators(), New Collections.Hashtable()))
     End Sub
 
     <Fact>
