@@ -2,7 +2,7 @@ Imports ICS.Libraries.ProcessModel
 Imports MIDETRA.DTM.Model.DataModel
 Imports Example
 
-''' <summary>Job 18: blocks and aspects described to the process model, the _MAIN parameters, block parameter lists.</summary>
+''' <summary>Blocks and aspects described to the process model, the _MAIN parameters, block parameter lists.</summary>
 Public Class BlockTests
 
     <Fact>

@@ -3,7 +3,7 @@ Imports ICS.Libraries.ProcessModel
 Imports MIDETRA.DTM.Model.DataModel
 
 Public Class CloneTests
-    ''' <summary>Job 19: a copy of the Setup group through a clone provider.</summary>
+    ''' <summary>A copy of the Setup group through a clone provider.</summary>
     <Fact>
     Public Sub CopiedGroupKeepsItsReferencesAndOwnState()
         Dim aDevice = SampleModel.OpenDevice()

@@ -7,7 +7,7 @@ Public Class DependTests
         Return Array.ConvertAll(DirectCast(aDepend, IFunctionDepend).AttachArgs(), Function(x) x.ID)
     End Function
 
-    ''' <summary>Job 16: the service view's #WHERE and the diagnosis text's STRUCT_ give their parameters as arguments.</summary>
+    ''' <summary>The service view's #WHERE and the diagnosis text's STRUCT_ give their parameters as arguments.</summary>
     <Fact>
     Public Sub WhereSelectionAndStructureGiveTheirParameters()
         Dim aDevice = SampleModel.OpenDevice()
@@ -36,7 +36,7 @@ Public Class DependTests
         Next
     End Sub
 
-    ''' <summary>Job 17: a translated text follows a language switch.</summary>
+    ''' <summary>A translated text follows a language switch.</summary>
     <Fact>
     Public Sub TranslatedTextsFollowTheLanguage()
         Dim aDevice = SampleModel.OpenDevice("eng")

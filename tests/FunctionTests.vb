@@ -22,7 +22,7 @@ Public Class FunctionTests
         Return CMainDependTable.Create(aDevice.Parser.ParseTable(aMainTable, "Name", False), aMainTable)
     End Function
 
-    ' Job 12: PostEdit of the upper limit "=LimitValue(&CALLER, &2, "1000")" gets two parameter
+    ' PostEdit of the upper limit "=LimitValue(&CALLER, &2, "1000")" gets two parameter
     ' arguments and a value argument, returns True and writes the clamped value back on detach.
     <Fact>
     Public Sub RunsAPrivateFunctionWithItsArgumentsAndWritesThemBack()
@@ -103,7 +103,7 @@ Public Class FunctionTests
         Assert.False(DirectCast(aOnline, IGlobalFunction).Execute())
     End Sub
 
-    ' Job 13: global validate "=ValidateLimits(&2, &3)", online diagnosis "=CheckStatus(&6, "12")",
+    ' Global validate "=ValidateLimits(&2, &3)", online diagnosis "=CheckStatus(&6, "12")",
     ' device diagnosis "=DiagnosisText" (arguments from the structure STRUCT_DIAG), key lookups.
     <Fact>
     Public Sub RunsTheGlobalFunctionsOfTheMainTable()
@@ -160,7 +160,7 @@ Public Class FunctionTests
         Assert.Equal(42, nValue)
     End Sub
 
-    ' Job 14: parameter 7's edit "=ArgumentView(#WHERE State=W)" makes the control.
+    ' Parameter 7's edit "=ArgumentView(#WHERE State=W)" makes the control.
     <Fact>
     Public Sub CreatesPassesALanguageToAndClosesAnExternalControl()
         Dim aDevice = OpenWithDefaults()

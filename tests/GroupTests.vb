@@ -11,7 +11,7 @@ Public Class GroupTests
         Return astrNames
     End Function
 
-    ''' <summary>Job 11: the Setup directory, its items and separator, rights per level, state, download order, a &amp;T reference.</summary>
+    ''' <summary>The Setup directory, its items and separator, rights per level, state, download order, a &amp;T reference.</summary>
     <Fact>
     Public Sub SetupGroupGivesItsItemsRightsStateLoadOrderAndItemLocks()
         Dim aDevice = SampleModel.OpenDevice()

@@ -5,7 +5,7 @@ Imports Example
 ''' <summary>Jobs 1-5: the model database, its version, user levels, environment lookups and condition tables.</summary>
 Public Class ModelTests
 
-#Region " Job 1: open the model and choose its language "
+#Region " Open the model and choose its language "
     <Fact>
     Public Sub OpensTheModelAndSwitchesItsLanguage()
         Dim aDevice = SampleModel.OpenDevice("eng")
@@ -45,7 +45,7 @@ Public Class ModelTests
     End Sub
 #End Region
 
-#Region " Job 2: select the version and map main types "
+#Region " Select the version and map main types "
     <Fact>
     Public Sub SelectsTheVersionAndMapsMainTypes()
         Dim aDevice = SampleModel.OpenDevice()
@@ -83,7 +83,7 @@ Public Class ModelTests
     End Sub
 #End Region
 
-#Region " Job 3: user levels and access "
+#Region " User levels and access "
     <Fact>
     Public Sub GrantsAccessByUserLevel()
         Dim aDevice = SampleModel.OpenDevice()
@@ -117,7 +117,7 @@ Public Class ModelTests
     End Sub
 #End Region
 
-#Region " Job 4: environment lookups "
+#Region " Environment lookups "
     <Fact>
     Public Sub LooksUpTablesTextsAndEntries()
         Dim aEnvironment As CSampleEnvironment = SampleModel.OpenDevice().Environment
@@ -160,7 +160,7 @@ Public Class ModelTests
     End Sub
 #End Region
 
-#Region " Job 5: condition tables and their context-free copies "
+#Region " Condition tables and their context-free copies "
     <Fact>
     Public Sub UnitFollowsTheConditionTable()
         Dim aDevice = SampleModel.OpenDevice()

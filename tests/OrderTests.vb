@@ -24,7 +24,7 @@ Public Class OrderTests
         Return aDevice
     End Function
 
-    ' Job 15: a read of the group "Process values", a write of the group "Setup", a write the
+    ' A read of the group "Process values", a write of the group "Setup", a write the
     ' device refuses.
     <Fact>
     Public Sub ReadsAndWritesTheParametersOfGroupsThroughOrders()

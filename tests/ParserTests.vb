@@ -2,7 +2,7 @@ Imports ICS.Libraries.ProcessModel
 Imports MIDETRA.DTM.Model.DataModel
 Imports Example
 
-''' <summary>Job 6: relation texts parsed into dependencies, with caches and just-in-time parsing.</summary>
+''' <summary>Relation texts parsed into dependencies, with caches and just-in-time parsing.</summary>
 Public Class ParserTests
 
     <Fact>
