@@ -27,21 +27,21 @@ Public Class CGroupArgument
 #End Region
 
     Public Overrides Function Detach(ByVal astrClient As String) As IFunctionNotify.ftEvent
-        ' blub becomes wholeBlock when either flag set holds a user change. An unchanged set is
+        ' ftResult becomes wholeBlock when either flag set holds a user change. An unchanged set is
         ' passed as Nothing.
-        Dim blub As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.none
-        Dim args As CArgProperties = Nothing
-        Dim argt As CArgProperties = Nothing
+        Dim ftResult As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.none
+        Dim dirFlags As CArgProperties = Nothing
+        Dim treeFlags As CArgProperties = Nothing
         If Not m_DirectoryFlags.IsNull Then
-            args = m_DirectoryFlags
-            blub = IFunctionNotify.ftEvent.wholeBlock
+            dirFlags = m_DirectoryFlags
+            ftResult = IFunctionNotify.ftEvent.wholeBlock
         End If
         If Not m_TreeItemFlags.IsNull Then
-            argt = m_TreeItemFlags
-            blub = IFunctionNotify.ftEvent.wholeBlock
+            treeFlags = m_TreeItemFlags
+            ftResult = IFunctionNotify.ftEvent.wholeBlock
         End If
-        If (blub = IFunctionNotify.ftEvent.wholeBlock) Then m_Group.SetArgProperties(args, argt, True)
-        Return blub
+        If (ftResult = IFunctionNotify.ftEvent.wholeBlock) Then m_Group.SetArgProperties(dirFlags, treeFlags, True)
+        Return ftResult
     End Function
 
     Public Overrides ReadOnly Property [Class]() As TArgumentClass
@@ -154,18 +154,18 @@ Public Class CGroupParamArgument
 #End Region
 
     Public Overrides Function Detach(ByVal astrClient As String) As IFunctionNotify.ftEvent
-        Dim inner As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.none
-        Dim argt As CArgProperties = Nothing
+        Dim ftResult As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.none
+        Dim treeFlags As CArgProperties = Nothing
         If Not m_TreeItemFlags.IsNull Then
-            argt = m_TreeItemFlags
-            inner = IFunctionNotify.ftEvent.wholeBlock
+            treeFlags = m_TreeItemFlags
+            ftResult = IFunctionNotify.ftEvent.wholeBlock
         End If
         ' SetArgProperties is called on every Detach, with Nothing when the tree flags are
         ' unchanged.
-        m_GroupItem.SetArgProperties(argt, m_nUserLevel)
+        m_GroupItem.SetArgProperties(treeFlags, m_nUserLevel)
         ' The local event and the base Detach event are combined bitwise, so either can report
         ' wholeBlock.
-        Return (inner Or MyBase.Detach(astrClient))
+        Return (ftResult Or MyBase.Detach(astrClient))
     End Function
 
     Public Overrides ReadOnly Property [Class]() As MIDETRA.DTM.PrivateFunctions.TArgumentClass
@@ -251,16 +251,16 @@ Public Class CGroupSeparatorArgument
 #End Region
 
     Public Overrides Function Detach(ByVal astrClient As String) As IFunctionNotify.ftEvent
-        Dim inner As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.none
-        Dim argt As CArgProperties = Nothing
+        Dim ftResult As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.none
+        Dim treeFlags As CArgProperties = Nothing
         If Not m_TreeItemFlags.IsNull Then
-            argt = m_TreeItemFlags
-            inner = IFunctionNotify.ftEvent.wholeBlock
+            treeFlags = m_TreeItemFlags
+            ftResult = IFunctionNotify.ftEvent.wholeBlock
         End If
         ' SetArgProperties is called on every Detach, with Nothing when the tree flags are
         ' unchanged.
-        m_GroupItem.SetArgProperties(argt, m_nUserLevel)
-        Return (inner Or MyBase.Detach(astrClient))
+        m_GroupItem.SetArgProperties(treeFlags, m_nUserLevel)
+        Return (ftResult Or MyBase.Detach(astrClient))
     End Function
 
 
