@@ -1015,8 +1015,8 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
         Dim i As Integer
         Dim lErrorCode As CProcessTagErrorCode
         Dim loParameter As CParameter
-        Dim lb As Boolean
-        Dim lint As Integer
+        Dim lbOutOfRange As Boolean
+        Dim lnRangeIndex As Integer
         Dim lstrHiGrenz As String
         Dim lstrLoGrenz As String
 
@@ -1052,12 +1052,12 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
                     If loParameter.IsInvalid Then
 
                         m_State = m_State Or eState.gsInvalid
-                        lb = Not loParameter.Range.IsBetween(loParameter.Value)
-                        If (lb) Then
-                            For lint = 0 To loParameter.Range.Count - 1
-                                lstrHiGrenz = DirectCast(loParameter.Range.GetMax(lint), CVariantValue).ToAnsiString
-                                lstrLoGrenz = DirectCast(loParameter.Range.GetMin(lint), CVariantValue).ToAnsiString
-                            Next lint
+                        lbOutOfRange = Not loParameter.Range.IsBetween(loParameter.Value)
+                        If (lbOutOfRange) Then
+                            For lnRangeIndex = 0 To loParameter.Range.Count - 1
+                                lstrHiGrenz = DirectCast(loParameter.Range.GetMax(lnRangeIndex), CVariantValue).ToAnsiString
+                                lstrLoGrenz = DirectCast(loParameter.Range.GetMin(lnRangeIndex), CVariantValue).ToAnsiString
+                            Next lnRangeIndex
                         End If
                     End If
 
