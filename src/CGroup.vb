@@ -908,12 +908,12 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
     End Function
 
     Public Function IsVrintable(ByVal anUserLevel As Integer) As Boolean
-        Dim lbIsDefined As Boolean = False
-        Dim lbIsPrintable As Boolean = m_TreeProperties.IsPrintable(anUserLevel, lbIsDefined)
+        Dim lbIsDefault As Boolean = False
+        Dim lbIsPrintable As Boolean = m_TreeProperties.IsPrintable(anUserLevel, lbIsDefault)
 
-        ' When the tree properties define printability for this level, visibility decides.
+        ' When the tree properties leave printability undefined, visibility decides.
         ' Otherwise the value from IsPrintable is returned.
-        If Not lbIsDefined Then Return lbIsPrintable
+        If Not lbIsDefault Then Return lbIsPrintable
         Return IsVisible(anUserLevel)
     End Function
 
