@@ -960,15 +960,15 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
 
 
     Public Function DoPreEdit(ByVal astrClient As String) As Boolean
-        Dim lbResult As Boolean = False
+        Dim lbCalled As Boolean = False
         ' The call flag is discarded, so callers see False both when PreEdit is missing and
         ' when it refuses.
-        Return ExecuteBoolAction("PreEdit", CCallContext.eAction.acEdit, astrClient, lbResult)
+        Return ExecuteBoolAction("PreEdit", CCallContext.eAction.acEdit, astrClient, lbCalled)
     End Function
 
     Public Function DoPostEdit(ByVal astrClient As String) As Boolean
-        Dim lbResult As Boolean = False
-        Return ExecuteBoolAction("PostEdit", CCallContext.eAction.acEdit, astrClient, lbResult)
+        Dim lbCalled As Boolean = False
+        Return ExecuteBoolAction("PostEdit", CCallContext.eAction.acEdit, astrClient, lbCalled)
     End Function
 
     Public Function BuildControlingParams(ByVal aParamList As CControlingParamList, ByVal anContext As CParameter.eControlingContext) As Integer
