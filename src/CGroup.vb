@@ -353,25 +353,25 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
                 Dim lstrParamName As String = loParameter.Name
                 Dim loUpOrder As CUpDownLoadKey = aGroupDesc.UploadOrder(lstrParamName)
                 Dim loDownOrder As CUpDownLoadKey = aGroupDesc.DownloadOrder(lstrParamName)
-                Dim lnDupCount As Integer = 0
+                Dim lnKeysAdded As Integer = 0
 
                 ' When two parameters carry the same key, the first one in block order keeps
                 ' the slot and the later one is left out of that direction.
                 If (loUpOrder IsNot Nothing) AndAlso (Not lsortedUpDownLoad(eTransDirection.otUpload).ContainsKey(loUpOrder)) Then
                     lsortedUpDownLoad(eTransDirection.otUpload).Add(loUpOrder, loParameter)
-                    lnDupCount = lnDupCount + 1
+                    lnKeysAdded = lnKeysAdded + 1
                 End If
 
                 If (loDownOrder IsNot Nothing) AndAlso (Not lsortedUpDownLoad(eTransDirection.otDownload).ContainsKey(loDownOrder)) Then
                     lsortedUpDownLoad(eTransDirection.otDownload).Add(loDownOrder, loParameter)
-                    lnDupCount = lnDupCount + 1
+                    lnKeysAdded = lnKeysAdded + 1
                 End If
 
                 ' A group keeps one shared order only when every parameter got both an upload
                 ' and a download key, neither key was already taken, and the two keys are
                 ' equal. One parameter missing a key or clashing with an earlier one makes the
                 ' group store separate lists.
-                lbResult = lbResult AndAlso lnDupCount = 2 AndAlso CUpDownLoadKey.IsEqual(loUpOrder, loDownOrder)
+                lbResult = lbResult AndAlso lnKeysAdded = 2 AndAlso CUpDownLoadKey.IsEqual(loUpOrder, loDownOrder)
             Next
         Next
 
