@@ -603,14 +603,14 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
     Protected Function GetExternalControlDepend(ByVal aName As String) As CFunctionDepend
         If m_Dependences Is Nothing Then Return Nothing
         Dim depend As CProcessDepend = m_Dependences.GetDepend(aName)
-        Dim BoolAction As New CDependAction(depend, aName, Me.Name)
+        Dim loAction As New CDependAction(depend, aName, Me.Name)
         ' Returns a function only when the dependence is executable; it is attached as an
         ' external-control call with no client.
-        If Not BoolAction.IsExecutable(System.TypeCode.Object) Then
+        If Not loAction.IsExecutable(System.TypeCode.Object) Then
             Return Nothing
         Else
-            BoolAction.Attach(aName, CCallContext.eAction.acExternalControl, String.Empty)
-            Return BoolAction.FunctionDepend
+            loAction.Attach(aName, CCallContext.eAction.acExternalControl, String.Empty)
+            Return loAction.FunctionDepend
         End If
     End Function
 #End Region
