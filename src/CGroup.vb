@@ -644,7 +644,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
                 m_UpDownLoad(j) = lSortedList
             Next
         End If
-        If Not m_Dependences Is Nothing Then m_Dependences = DirectCast(m_Dependences.Clone(aProvider), CZenvitecDependRecord)
+        If Not m_Dependences Is Nothing Then m_Dependences = m_Dependences.Clone(aProvider)
         ' Tree and dir properties are cloned without a null check, so both must be set on the
         ' source group.
         m_TreeProperties = DirectCast(m_TreeProperties.Clone(aProvider), CGroupProperties)
@@ -1037,7 +1037,7 @@ Public MustInherit Class CGroup : Inherits CProcessGroup : Implements IGroupItem
         Next
 
         For i = 0 To m_Items.Count - 1
-            loGroupItem = CType(m_Items.Item(i), CGroupItem)
+            loGroupItem = m_Items.Item(i)
 
             If loGroupItem.Type = "_PARAMETER" Then
                 If loGroupItem.IsVisible(Environment.UserLevel) OrElse aIncludeInvisibleParameter Then

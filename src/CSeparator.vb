@@ -27,7 +27,7 @@ Public Class CSeparator
         m_strName = aSeparator.m_strName
         ' Dependences are optional, and a missing record stays Nothing in the clone.
         If aSeparator.m_Dependences IsNot Nothing Then
-            m_Dependences = CType(aSeparator.m_Dependences.Clone(aProvider), CZenvitecDependRecord)
+            m_Dependences = aSeparator.m_Dependences.Clone(aProvider)
         End If
         m_ViewProperties = CType(aSeparator.m_ViewProperties.Clone(aProvider), CParamProperties)
     End Sub
