@@ -27,7 +27,7 @@ Public Class CSeparatorArgument
     Public Overrides Function Detach(ByVal astrClient As String) As IFunctionNotify.ftEvent
         ' Pushes the pending flags into the separator and reports Class, combined with the base
         ' result.
-        Dim ftResult As IFunctionNotify.ftEvent = 0
+        Dim ftResult As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.none
         If Not m_SeparatorFlags.IsNull Then
             m_Separator.ArgProperties = m_SeparatorFlags
             ftResult = IFunctionNotify.ftEvent.Class
