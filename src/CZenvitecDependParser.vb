@@ -1748,7 +1748,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
         Return jitDepend
     End Function
 
-    Private ReadOnly Property Dependences1() As System.Collections.Generic.Dictionary(Of String, CProcessJitDepend) Implements IJitDependCreator.Dependences
+    Private ReadOnly Property JitDependences() As System.Collections.Generic.Dictionary(Of String, CProcessJitDepend) Implements IJitDependCreator.Dependences
         Get
             Return m_Dependences.JitDependences
         End Get
