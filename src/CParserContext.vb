@@ -81,8 +81,8 @@ Friend Class CParserContext
         ' The type comes from the innermost source's table. It is Empty when nothing is pushed,
         ' the source has no table, or the property name is empty.
         If m_SourceStack.Count = 0 Then Return TypeCode.Empty
-        Dim aStack As CSourceStackItem = CType(m_SourceStack.Peek, CSourceStackItem)
-        Dim aTable As CDatabaseTable = aStack.m_Table
+        Dim aSource As CSourceStackItem = CType(m_SourceStack.Peek, CSourceStackItem)
+        Dim aTable As CDatabaseTable = aSource.m_Table
         If aTable Is Nothing OrElse astrProperty = String.Empty Then
             Return TypeCode.Empty
         Else

@@ -463,8 +463,8 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
 
         Try
             If aGroup.Blocks.Count = 0 Then
-                Dim strName As String = String.Format("group {0} is empty (no paramters assigned)", aGroup.Id)
-                m_Context.TraceWarning(strName)
+                Dim strWarning As String = String.Format("group {0} is empty (no paramters assigned)", aGroup.Id)
+                m_Context.TraceWarning(strWarning)
                 Return Nothing
             End If
 
@@ -685,11 +685,11 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
 
         ' A directory row is the group itself. Any other row belongs to the group given by its
         ' parent ID.
-        Dim bIsDirectiory As Boolean = _
+        Dim bIsDirectory As Boolean = _
             (treeTable.GetFromTable(row) = "_DIRECTORY")
 
         Dim strGrpID As String = strItemID
-        If Not bIsDirectiory Then
+        If Not bIsDirectory Then
             strGrpID = treeTable.GetParentID(row)
         End If
 
@@ -703,7 +703,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
             Return CInvalidDepend.Exemplar
         End If
 
-        If bIsDirectiory Then
+        If bIsDirectory Then
             depend = New CGroupDepend(group)
         Else
             strItemID = treeTable.GetID(row)
@@ -962,8 +962,8 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
             Dim strFormat As String = String.Empty
             ' A format must start with "%". Otherwise a warning is traced and an empty format is
             ' used.
-            Dim bIsValueCreated As Boolean = astrEdit.StartsWith("%", StringComparison.Ordinal)
-            If Not bIsValueCreated Then
+            Dim bIsValidFormat As Boolean = astrEdit.StartsWith("%", StringComparison.Ordinal)
+            If Not bIsValidFormat Then
                 Dim strError As String = _
                     String.Format("invalid format string defined (see edit column)")
                 m_Context.TraceWarning(aParam, astrClass, strError)
@@ -1545,7 +1545,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
 
         ' m_Block is saved and restored, but when the device block is used, m_ParamTable stays on
         ' the device block's table afterwards.
-        Dim param As CBlock = m_Block
+        Dim savedBlock As CBlock = m_Block
         If (m_Block Is Nothing) Then
             m_Block = GetDeviceBlock()
             If (m_Block Is Nothing) Then Return Nothing
@@ -1554,7 +1554,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
 
         ' Errors are ignored here, so a partly parsed table is kept in the cache.
         Dim depend As CZenvitecDependTable = ParseTable(aTable, astrColumn, abIsViewProperty, True)
-        m_Block = param
+        m_Block = savedBlock
 
         Return depend
     End Function
