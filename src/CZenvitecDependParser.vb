@@ -344,8 +344,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
         ' to astrProperty.
         Dim dependProperty As CProcessDepend = aParser.ParseParamProp(aParam, astrArgs(0))
         If dependProperty Is CInvalidDepend.Exemplar Then Return dependProperty
-        Dim dependPropery As New CParamPropDepend(astrProperty, aParam, dependProperty)
-        Return dependPropery
+        Return New CParamPropDepend(astrProperty, aParam, dependProperty)
     End Function
 
     Private Shared Function CreateParamValue(ByVal aParser As CZenvitecDependParser, _
@@ -365,8 +364,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
 
         Dim dependClass As CProcessDepend = aParser.ParseParamClass(aParam)
         If dependClass Is CInvalidDepend.Exemplar Then Return dependClass
-        Dim depend As New CParamPropDepend(astrProperty, aParam, dependClass)
-        Return depend
+        Return New CParamPropDepend(astrProperty, aParam, dependClass)
     End Function
 
     Private Shared Function CreateParamListClass(ByVal aParser As CZenvitecDependParser, _
@@ -1090,8 +1088,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
             Return CInvalidDepend.Exemplar
         End If
 
-        Dim ctrlDepend As New CParamControlClass(aParam, astrProperty, funcDepend)
-        Return ctrlDepend
+        Return New CParamControlClass(aParam, astrProperty, funcDepend)
     End Function
 
     Protected Function ParseClass(ByVal aParam As CParameter, _
@@ -1685,8 +1682,7 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
         Dim table As New CZenvitecSeparatorTable()
         If Not table.Open(Me.Database) Then Return Nothing
 
-        Dim depend As CZenvitecDependTable = Me.ParseTable(table, String.Empty, False)
-        Return depend
+        Return Me.ParseTable(table, String.Empty, False)
     End Function
 
     Public Function Create(ByVal aGroups As CProcessGroupList, _
