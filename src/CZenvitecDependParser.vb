@@ -671,8 +671,8 @@ Public Class CZenvitecDependParser : Implements IJitDependCreator
         Dim depend As CProcessDepend = m_Dependences.GetDepend(strUniqueKey)
         If Not depend Is Nothing Then Return depend
 
-        ' Substring(2) drops the "&T" prefix.
-        Dim strItemID As String = astrRelation.Substring(2)
+        ' Substring(TREEREF.Length) drops the "&T" prefix.
+        Dim strItemID As String = astrRelation.Substring(TREEREF.Length)
         If (m_Groups Is Nothing) OrElse (m_Blocks Is Nothing) Then Return CInvalidDepend.Exemplar
 
         Dim treeTable As New CZenvitecJoinedTreeTable
