@@ -250,7 +250,7 @@ Public Class CParameter
         ' When the provider reports this object as not cloned, the references shared by the
         ' copy constructor are kept.
         If (aProvider.IsCloned(Me) Is ICS.Libraries.Core.CTriState.FALSE) Then Return True
-        If Not (m_Dependences Is Nothing) Then m_Dependences = DirectCast(m_Dependences.Clone(aProvider), CZenvitecDependRecord)
+        If Not (m_Dependences Is Nothing) Then m_Dependences = m_Dependences.Clone(aProvider)
         m_ViewProperties = DirectCast(m_ViewProperties.Clone(aProvider), CParamProperties)
         Return True
     End Function
@@ -502,7 +502,7 @@ Public Class CParameter
                 ' A bound equal to its data type's minimum counts as open and is returned as
                 ' Nothing; other bounds are formatted like the value. A total range returns
                 ' Nothing instead of an array.
-                If aValue Is Nothing OrElse aValue.Equals(ICS.Libraries.ProcessModel.CProcessValue.MinValue(CType(aValue, ICS.Libraries.Core.CVariantValue).DataType)) Then
+                If aValue Is Nothing OrElse aValue.Equals(ICS.Libraries.ProcessModel.CProcessValue.MinValue(aValue.DataType)) Then
                     rValue(nIdx) = Nothing
                 Else
                     rValue(nIdx) = GetClassDisplayValue(aValue)
@@ -522,7 +522,7 @@ Public Class CParameter
                 aValue = MyBase.Range.GetMax(nIdx)
                 ' A bound equal to its data type's maximum counts as open and is returned as
                 ' Nothing.
-                If aValue Is Nothing OrElse aValue.Equals(ICS.Libraries.ProcessModel.CProcessValue.MaxValue(CType(aValue, ICS.Libraries.Core.CVariantValue).DataType)) Then
+                If aValue Is Nothing OrElse aValue.Equals(ICS.Libraries.ProcessModel.CProcessValue.MaxValue(aValue.DataType)) Then
                     rValue(nIdx) = Nothing
                 Else
                     rValue(nIdx) = GetClassDisplayValue(aValue)

@@ -77,7 +77,7 @@ Public Class CParameterSemantic
     Dim nI As Integer
 
     ' A Nothing description leaves the current values untouched.
-    If aParamSemanticDesc Is Nothing Then Return CInt(False)
+    If aParamSemanticDesc Is Nothing Then Return False
 
     m_strType = aParamSemanticDesc.Type
     m_strKind = aParamSemanticDesc.Kind
