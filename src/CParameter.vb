@@ -181,8 +181,8 @@ Public Class CParameter
                 Return False
         End Select
 
-        Dim fsingle As Double = 0
-        Return (Double.TryParse(astrValue, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, fsingle))
+        Dim dValue As Double = 0
+        Return (Double.TryParse(astrValue, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, dValue))
     End Function
 
 #End Region
@@ -306,21 +306,21 @@ Public Class CParameter
     End Function
 
     Public Shared Function GetCompareCondition(ByVal anCompare As eCompare, ByVal astrStates As String) As ICS.Libraries.ProcessModel.IProcessObjectSelectCondition
-        Dim anState As Integer
+        Dim nIndex As Integer
         Dim aStates As Char() = astrStates.ToCharArray
         Dim strStExcl As String
         Dim strStIncl As String
         strStIncl = String.Empty
         strStExcl = String.Empty
-        For anState = 0 To aStates.Length - 1
+        For nIndex = 0 To aStates.Length - 1
             ' A '!' marks the next character as excluded, and the loop skips that character by
             ' advancing the counter. A '!' as the last character reads past the end of the
             ' array and throws.
-            If aStates(anState) = "!"c Then
-                anState += 1
-                strStExcl &= aStates(anState)
+            If aStates(nIndex) = "!"c Then
+                nIndex += 1
+                strStExcl &= aStates(nIndex)
             Else
-                strStIncl &= aStates(anState)
+                strStIncl &= aStates(nIndex)
             End If
         Next
         ' This is the same Trim test as in IsStateSet, and N is the only letter allowed as an

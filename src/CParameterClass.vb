@@ -536,15 +536,15 @@ Public Class CParamListClass
         If m_DependTable Is Nothing Then Return False
         ' Arrays are sized for every row because the number in range is only known afterwards. A
         ' table with no rows gives empty arrays.
-        Dim llValueList(m_DependTable.RowCount - 1) As CProcessValue
+        Dim lValueList(m_DependTable.RowCount - 1) As CProcessValue
         Dim lDependList(m_DependTable.RowCount - 1) As CProcessDepend
-        Dim liSelect As Integer = GetSelectTable(aRange, llValueList, lDependList)
+        Dim liSelect As Integer = GetSelectTable(aRange, lValueList, lDependList)
         ' When no row is in range, the result is False and the ByRef arrays are left untouched.
         If liSelect <= 0 Then Return False
         ReDim aRawValues(liSelect - 1)
         ReDim aDisplayValues(liSelect - 1)
         For liIndex As Integer = 0 To liSelect - 1
-            aRawValues(liIndex) = llValueList(liIndex)
+            aRawValues(liIndex) = lValueList(liIndex)
             aDisplayValues(liIndex) = lDependList(liIndex).Value.ToString()
         Next liIndex
         Return True
