@@ -30,9 +30,8 @@ Public Class CParamStringClass
         vecDependConversion = DoIfConversionFunction(m_ProcessTag.Value, True, vecConvertedValue)
         If vecDependConversion IsNot Nothing Then vecConvertedValue = m_ProcessTag.Value
         ' Mit out Parameter ist das Interface IPrivateFunction nicht kompatibel d.h. Parameter als Referenz übergeben
-        Dim astrStr As String = vecConvertedValue.ToPrecisionString
         ' The result is always String-typed, whatever the tag's data type.
-        Return New CProcessValue(astrStr, TypeCode.String)
+        Return New CProcessValue(vecConvertedValue.ToPrecisionString, TypeCode.String)
     End Function
 
     Protected Overrides ReadOnly Property ClassName() As String

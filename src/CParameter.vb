@@ -33,20 +33,14 @@ Public Class CParameter
     ''' </summary>
     Shared Sub New()
         m_XmlNaN = System.Xml.XmlConvert.ToString(Single.NaN)
-        Dim nanSingle As Single = Single.NaN
-        m_ClrInvariantNaN = nanSingle.ToString(System.Globalization.CultureInfo.InvariantCulture)
-        nanSingle = Single.NaN
-        m_ClrCurrentNaN = nanSingle.ToString()
+        m_ClrInvariantNaN = Single.NaN.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        m_ClrCurrentNaN = Single.NaN.ToString()
         m_XmlPositiveInf = System.Xml.XmlConvert.ToString(Single.PositiveInfinity)
-        Dim infSingle As Single = Single.PositiveInfinity
-        m_ClrInvariantPositiveInf = infSingle.ToString(System.Globalization.CultureInfo.InvariantCulture)
-        infSingle = Single.PositiveInfinity
-        m_ClrCurrentPositiveInf = infSingle.ToString()
+        m_ClrInvariantPositiveInf = Single.PositiveInfinity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        m_ClrCurrentPositiveInf = Single.PositiveInfinity.ToString()
         m_XmlNegativeInf = System.Xml.XmlConvert.ToString(Single.NegativeInfinity)
-        infSingle = Single.NegativeInfinity
-        m_ClrInvariantNegativeInf = infSingle.ToString(System.Globalization.CultureInfo.InvariantCulture)
-        infSingle = Single.NegativeInfinity
-        m_ClrCurrentNegativeInf = infSingle.ToString()
+        m_ClrInvariantNegativeInf = Single.NegativeInfinity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        m_ClrCurrentNegativeInf = Single.NegativeInfinity.ToString()
     End Sub
 
 #End Region
@@ -431,7 +425,6 @@ Public Class CParameter
         Dim paramClass As CParameterClass = Me.ParameterClass()
         Dim dependAction As New CDependAction(paramClass, "PARAMCLASS", Me.Name)
         If Not dependAction.IsExecutable(TypeCode.Object) Then Return Nothing
-        Dim bCalled As Boolean = False
         Return dependAction.FunctionDepend
     End Function
 
@@ -876,8 +869,7 @@ Public Class CParameter
         Get
             Dim paramClass As CParameterClass = Me.ParameterClass()
             If Not TypeOf paramClass Is CParamListClass Then Return Nothing
-            Dim rValue As System.Collections.Hashtable = DirectCast(paramClass, CParamListClass).GetSelectedRow(Me.Value)
-            Return rValue
+            Return DirectCast(paramClass, CParamListClass).GetSelectedRow(Me.Value)
         End Get
     End Property
 
