@@ -69,7 +69,7 @@ Public Class CPrivateFunction
     End Function
 
     Public Shared Function DetachArgs(ByVal astrClient As String, ByVal aFuncArgs() As MIDETRA.DTM.Model.PrivateFunctions.IFunctionArgumentEx) As IFunctionNotify.ftEvent
-        Dim nNotifyEvent As IFunctionNotify.ftEvent = 0
+        Dim nNotifyEvent As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.none
 
         ' Nothing (no arguments were attached) gives no events. Events from all arguments are
         ' OR-ed, so 1 and 4 give 5.
