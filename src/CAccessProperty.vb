@@ -60,8 +60,7 @@ Public Class CAccessProperty
     Public ReadOnly Property IsDefined() As Boolean
         Get
             ' Requires a dependency; the parameterless constructor leaves m_Depend as Nothing.
-            Dim aUserLevel As String = m_Depend.Value.ToString()
-            Return aUserLevel <> String.Empty
+            Return m_Depend.Value.ToString() <> String.Empty
         End Get
     End Property
 
