@@ -44,13 +44,13 @@ Public Class CZenvitecVersionTable
         Dim lower As CProcessValue = New CProcessValue(strVer, TypeCode.Int32)
         Dim strRange As String = GetRange(anRow)
         If (strRange = String.Empty) Then
-            Dim b As Integer
-            If Not lower.GetValue(b) Then
+            Dim nLower As Integer
+            If Not lower.GetValue(nLower) Then
                 Return New CProcessRange()
             End If
             ' A version without an explicit range covers ten values starting at VER, e.g. VER
             ' "20" gives 20..29. A VER that is not an integer yields an empty range.
-            Return New CProcessRange(New CProcessValue(b, TypeCode.Int32), New CProcessValue(b + 9, TypeCode.Int32))
+            Return New CProcessRange(New CProcessValue(nLower, TypeCode.Int32), New CProcessValue(nLower + 9, TypeCode.Int32))
         End If
         ' An explicit range is written with "..", e.g. "20..35", and takes precedence over
         ' VER.
@@ -131,9 +131,9 @@ Public Class CZenvitecVersionTable
     ''' to astrTableName.
     ''' </summary>
     Public Function GetMainTypeOfTableName(ByVal astrTableName As String) As String
-        Dim selection As String = String.Empty
+        Dim strMappedName As String = String.Empty
         For i As Integer = 0 To CZenvitecVersionTable.m_MainTypes.Length - 1
-            If Me.GetVersionString(CZenvitecVersionTable.m_MainTypes(i), selection) AndAlso (astrTableName = selection) Then
+            If Me.GetVersionString(CZenvitecVersionTable.m_MainTypes(i), strMappedName) AndAlso (astrTableName = strMappedName) Then
                 Return CZenvitecVersionTable.m_MainTypes(i)
             End If
         Next i
