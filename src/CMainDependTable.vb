@@ -99,20 +99,20 @@ Public Class CMainDependTable
 		' split all properties
 		Dim nKeyIndex As Integer = GetColIndex("Type")
 		For nRow As Integer = 0 To RowCount - 1
-			Dim strTestKey As String = GetItem(nRow, nKeyIndex)
+			Dim strKey As String = GetItem(nRow, nKeyIndex)
 			' With abIgnoreEmptyKeys False, an empty key is kept like any other key.
-			If strTestKey = String.Empty AndAlso abIgnoreEmptyKeys Then
+			If strKey = String.Empty AndAlso abIgnoreEmptyKeys Then
 				' ignore empty keys
 				Continue For
 			End If
-			If CZenvitecMainTable.IsFunction(strTestKey) Then
+			If CZenvitecMainTable.IsFunction(strKey) Then
 				' continue for empty keys or ZENVITEC function keys
 				Continue For
 			End If
-			Dim strKey As String = GetItem(nRow, m_nValueCol)
+			Dim strValue As String = GetItem(nRow, m_nValueCol)
 			' Hashtable.Add throws on a duplicate key, so two rows with the same Type
 			' (including two empty ones) make the call fail.
-			translations.Add(strTestKey, strKey)
+			translations.Add(strKey, strValue)
 		Next
 		Return translations
 	End Function
