@@ -128,15 +128,15 @@ Public Class CBlockParameterList
 
         ' Only the first entry with the unknown key is renamed. KeyValuePair is immutable, so the
         ' entry is replaced and its tag list is carried over.
-        Dim lsKey As Integer = m_ParamLists.FindIndex(Function(x As KeyValuePair(Of String, List(Of CProcessTag))) x.Key = astrUnknownKey)
+        Dim lnIndex As Integer = m_ParamLists.FindIndex(Function(x As KeyValuePair(Of String, List(Of CProcessTag))) x.Key = astrUnknownKey)
 
-        If (lsKey = -1) Then
+        If (lnIndex = -1) Then
 
             Return False
 
         End If
         ' replace the entry
-        m_ParamLists(lsKey) = New KeyValuePair(Of String, List(Of CProcessTag))(astrKnownKey, m_ParamLists(lsKey).Value)
+        m_ParamLists(lnIndex) = New KeyValuePair(Of String, List(Of CProcessTag))(astrKnownKey, m_ParamLists(lnIndex).Value)
 
         Return True
 
@@ -178,15 +178,15 @@ Public Class CBlockParameterList
         ' finds the parameter
         ' add it to the list
         Dim pBlock As CProcessBlock
-        Dim anIndex As Integer = m_Blocks.Find(astrBlockKey)
+        Dim lnBlockIndex As Integer = m_Blocks.Find(astrBlockKey)
 
-        If (anIndex = -1) Then
+        If (lnBlockIndex = -1) Then
 
             Return AddParam(GetUnknown(aParameter), aParameter)
 
         End If
 
-        pBlock = m_Blocks(anIndex)
+        pBlock = m_Blocks(lnBlockIndex)
 
         ' The tag must exist by name in the block; otherwise it is rejected.
         If (pBlock.FindTag(aParameter.Name) = -1) Then
@@ -232,16 +232,16 @@ Public Class CBlockParameterList
 
         ' try to find the block
         Dim pBlock As CProcessBlock
-        Dim anBIndex As Integer = m_Blocks.Find(astrBlockKey)
+        Dim lnBlockIndex As Integer = m_Blocks.Find(astrBlockKey)
 
         ' check if the block is known
-        If (anBIndex = -1) Then
+        If (lnBlockIndex = -1) Then
 
             Return False
 
         End If
 
-        pBlock = m_Blocks.Item(anBIndex)
+        pBlock = m_Blocks.Item(lnBlockIndex)
 
         ' add it to the list
         Return (AddParam(pBlock.Key.ToString(), pBlock.GetTag(astrParameter)))
@@ -290,27 +290,27 @@ Public Class CBlockParameterList
     Public Function Find(ByVal astrBlockKey As String, ByVal aParameter As CProcessTag) As Integer()
 
         ' Only the first entry with this key is searched.
-        Dim lbIndex As Integer = m_ParamLists.FindIndex(Function(x As KeyValuePair(Of String, List(Of CProcessTag))) x.Key = astrBlockKey)
+        Dim lnBlockIndex As Integer = m_ParamLists.FindIndex(Function(x As KeyValuePair(Of String, List(Of CProcessTag))) x.Key = astrBlockKey)
 
-        If (lbIndex = -1) Then
+        If (lnBlockIndex = -1) Then
 
             Return New Integer() {-1, -1}
 
         End If
 
-        Dim lParamList As List(Of CProcessTag) = m_ParamLists(lbIndex).Value
-        Dim lpIndex As Integer
+        Dim lParamList As List(Of CProcessTag) = m_ParamLists(lnBlockIndex).Value
+        Dim lnParamIndex As Integer
 
         ' aParameter must not be Nothing; the match is by Name.
-        lpIndex = lParamList.FindIndex(Function(x As CProcessTag) x.Name = aParameter.Name)
+        lnParamIndex = lParamList.FindIndex(Function(x As CProcessTag) x.Name = aParameter.Name)
 
-        If (lpIndex = - 1) Then
+        If (lnParamIndex = - 1) Then
 
-            Return New Integer() {lbIndex, -1}
+            Return New Integer() {lnBlockIndex, -1}
 
         End If
 
-        Return New Integer() {lbIndex, lpIndex}
+        Return New Integer() {lnBlockIndex, lnParamIndex}
 
     End Function
 
