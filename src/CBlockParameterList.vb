@@ -78,15 +78,14 @@ Public Class CBlockParameterList
     '' * @param aParameter the parameter to be added
     '' * @return true if param successfully added, false on not available, or double
     Protected Function AddParam(ByVal astrKey As String, ByVal aParameter As CProcessTag) As Boolean
-        Dim lstrKeyPrv As String = astrKey
         Dim lnBlockIndex As Integer = -1
 
         ' A Nothing key skips the search, so every call with Nothing appends a new entry.
         ' Parameters of unknown blocks therefore each get their own entry, and the duplicate check
         ' never spans them.
-        If (lstrKeyPrv IsNot Nothing) Then
+        If (astrKey IsNot Nothing) Then
 
-            lnBlockIndex = m_ParamLists.FindIndex(Function(x As KeyValuePair(Of String, List(Of CProcessTag))) x.Key = lstrKeyPrv)
+            lnBlockIndex = m_ParamLists.FindIndex(Function(x As KeyValuePair(Of String, List(Of CProcessTag))) x.Key = astrKey)
 
         End If
 
@@ -96,7 +95,7 @@ Public Class CBlockParameterList
         If (lnBlockIndex = -1) Then
 
             lParameterList = New List(Of CProcessTag)()
-            lParameterContainer = New KeyValuePair(Of String, List(Of CProcessTag))(lstrKeyPrv, lParameterList)
+            lParameterContainer = New KeyValuePair(Of String, List(Of CProcessTag))(astrKey, lParameterList)
             m_ParamLists.Add(lParameterContainer)
 
         Else

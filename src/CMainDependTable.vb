@@ -77,8 +77,7 @@ Public Class CMainDependTable
 			If m_nPrimProtocol = -1 Then
 				Return String.Empty
 			End If
-			Dim depend As CProcessDepend = GetDepend(m_nPrimProtocol, m_nValueCol)
-			Return depend.Value.ToString()
+			Return GetDepend(m_nPrimProtocol, m_nValueCol).Value.ToString()
 		End Get
 	End Property
 

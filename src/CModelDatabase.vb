@@ -77,9 +77,7 @@ Public MustInherit Class CModelDatabase
 
 	Public Overridable Function OpenLanguage(ByVal astrLanguageId As String) As Boolean
 
-		Dim lLanguage As CLanguageDesc = GetLanguageDesc()
-
-		Return OpenLanguage(lLanguage, astrLanguageId)
+		Return OpenLanguage(GetLanguageDesc(), astrLanguageId)
 
 	End Function
 
