@@ -302,14 +302,12 @@ Public Class CZenvitecContextFreeParamTable
         ' Rows with a format keep their Edit value. The others move it to PARAMCLASS and clear
         ' Edit.
         If Not table.IsEditFormat(nRow) Then
-          Dim strVal As String = table.GetEdit(nRow)
-          table.SetItemString(nRow, PARAMCLASS, strVal)
+          table.SetItemString(nRow, PARAMCLASS, table.GetEdit(nRow))
           table.SetItemString(nRow, "Edit", String.Empty)
         End If
         ' The post-read text is moved, not copied, so it no longer appears under POSTREAD.
         If table.IsDiagnostics(nRow) Then
-          Dim strVal As String = table.GetPostRead(nRow)
-          table.SetItemString(nRow, DIAGNOSTICS, strVal)
+          table.SetItemString(nRow, DIAGNOSTICS, table.GetPostRead(nRow))
           table.SetItemString(nRow, POSTREAD, String.Empty)
         End If
       Next nRow
