@@ -220,7 +220,7 @@ Public Class CFunctionDepend
 		Dim arrFuncArgs() As IPrivateFunctionArg = Nothing
 		Dim strClient As String = CPrivateFunction.GLOBALCLIENT
 		Dim eAction As CCallContext.eAction = PF.CCallContext.eAction.RETRIEVE
-		Dim argcv() As CConstValueDepend = Nothing
+		Dim arrImplicitArgs() As CConstValueDepend = Nothing
 		If argValues IsNot Nothing Then
 			strClient = argValues(0).ToString()
 			Dim nAction As Integer = 0
@@ -229,15 +229,15 @@ Public Class CFunctionDepend
 			' The two extra values become constant implicit arguments placed ahead of the
 			' parsed ones. For a conversion, that is the direction flag, then the value.
 			If argValues.Length = 4 Then
-				ReDim argcv(1)
-				argcv(0) = New CConstValueDepend(argValues(2))
-				argcv(1) = New CConstValueDepend(argValues(3))
+				ReDim arrImplicitArgs(1)
+				arrImplicitArgs(0) = New CConstValueDepend(argValues(2))
+				arrImplicitArgs(1) = New CConstValueDepend(argValues(3))
 			End If
 		End If
 
 		' Nothing is executed when the arguments cannot be serialized or the return type does
 		' not fit; Empty is returned instead.
-		If Not Serialize(m_ArgDepend, argcv, arrFuncArgs) Then
+		If Not Serialize(m_ArgDepend, arrImplicitArgs, arrFuncArgs) Then
 			Return CProcessValue.Empty
 		ElseIf Not Me.IsExecutable(Me.DataTypes) Then
 			Return CProcessValue.Empty
@@ -301,9 +301,9 @@ Public Class CFunctionDepend
 		' check wether function defined by arguments
 		Dim nColArg As Integer
 		Dim functionId As String = String.Empty
-		Dim astrFuncArgs As String = String.Empty
+		Dim strFuncArgs As String = String.Empty
 		' Malformed parentheses are traced with the raw function text.
-		If Not SplitFuncArgs(astrFunc, functionId, astrFuncArgs) Then
+		If Not SplitFuncArgs(astrFunc, functionId, strFuncArgs) Then
 			Dim strError As String = String.Format("{0}", astrFunc)
 			aParser.Context.TraceError(aParam, astrProperty, strError)
 			Return False
@@ -312,7 +312,7 @@ Public Class CFunctionDepend
 
 		' try create function with arguments 
 		Dim func As New CPrivateFunction(aParser.Context.EventLog)
-		If Not func.Parse(aParser, functionId, astrFuncArgs, aReturnType) Then
+		If Not func.Parse(aParser, functionId, strFuncArgs, aReturnType) Then
 			Dim strError As String = String.Format("can not create function {0}", functionId)
 			aParser.Context.TraceError(aParam, astrProperty, strError)
 			Return False
@@ -320,11 +320,11 @@ Public Class CFunctionDepend
 		' The function is set before its arguments are parsed. It is cleared again if any
 		' argument turns out invalid.
 		m_Function = func
-		If astrFuncArgs = String.Empty Then
+		If strFuncArgs = String.Empty Then
 			Return True
 		End If
 		' split all properties
-		Dim argStrings() As String = astrFuncArgs.Split(New Char() {","c})
+		Dim argStrings() As String = strFuncArgs.Split(New Char() {","c})
 		Dim argTable As CZenvitecDependTable = New CZenvitecDependTable()
 		' One column with a row per argument. nColArg is never assigned, so it keeps its
 		' default of 0.
@@ -382,13 +382,13 @@ Public Class CFunctionDepend
 			Dim aParams As New ArrayList()
 			For nArg As Integer = 0 To arrArgs.Length - 1
 				Dim dependArg As IControlingDepend = arrArgs(nArg)
-				Dim arg As CParameter() = dependArg.Parameters
-				If arg Is Nothing Then
+				Dim argParams As CParameter() = dependArg.Parameters
+				If argParams Is Nothing Then
 					Continue For
 				End If
-				For nParam As Integer = 0 To arg.Length - 1
-					If Not aParams.Contains(arg(nParam)) Then
-						aParams.Add(arg(nParam))
+				For nParam As Integer = 0 To argParams.Length - 1
+					If Not aParams.Contains(argParams(nParam)) Then
+						aParams.Add(argParams(nParam))
 					End If
 				Next
 			Next
@@ -430,12 +430,12 @@ Public Class CFunctionDepend
 	Private Function Execute(ByVal astrClient As String) As Object Implements PrivateFunctions.IFunctionDepend.Execute
 		' Only Object results are handed out. Other types, or a value that cannot be
 		' extracted, give Nothing.
-		Dim cv As CProcessValue = Execute(astrClient, PF.CCallContext.eAction.DEPEND)
-		If cv.DataType <> TypeCode.Object Then
+		Dim cvlResult As CProcessValue = Execute(astrClient, PF.CCallContext.eAction.DEPEND)
+		If cvlResult.DataType <> TypeCode.Object Then
 			Return Nothing
 		End If
 		Dim retObj As Object = Nothing
-		If Not cv.GetValue(retObj) Then
+		If Not cvlResult.GetValue(retObj) Then
 			Return Nothing
 		End If
 		Return retObj
