@@ -138,8 +138,8 @@ Public Class CParamRangeDepend
     Public Overloads ReadOnly Property Range() As CProcessRange Implements IParamRangeDepend.Range
         Get
             ' The resolved value must be range text for the tag's data type.
-            Dim vecMinDepend As CProcessDepend = Me.Resolve(Me)
-            Return CProcessRange.Parse(vecMinDepend.ValueIfString, m_ProcessTag.DataType)
+            Dim vecRangeDepend As CProcessDepend = Me.Resolve(Me)
+            Return CProcessRange.Parse(vecRangeDepend.ValueIfString, m_ProcessTag.DataType)
         End Get
     End Property
 
@@ -148,7 +148,7 @@ Public Class CParamRangeDepend
     ''' <summary>
     ''' Interface callers get the same "[PR]" name as Name.
     ''' </summary>
-    Private ReadOnly Property Name1() As String Implements IParamRangeDepend.Name
+    Private ReadOnly Property IParamRangeDepend_Name() As String Implements IParamRangeDepend.Name
         Get
             Return Name
         End Get
@@ -265,14 +265,14 @@ Public Class CParamRangeDepends
 
     Public ReadOnly Property Range() As CProcessRange Implements IParamRangeDepend.Range
         Get
-            Dim vecMinDepend As CProcessDepend = Me.Resolve(Me)
-            Return CProcessRange.Parse(vecMinDepend.ValueIfString, m_ProcessTag.DataType)
+            Dim vecRangeDepend As CProcessDepend = Me.Resolve(Me)
+            Return CProcessRange.Parse(vecRangeDepend.ValueIfString, m_ProcessTag.DataType)
         End Get
     End Property
 
 #Region "IParamRangeDepend Members"
 
-    Private ReadOnly Property Name1() As String Implements IParamRangeDepend.Name
+    Private ReadOnly Property IParamRangeDepend_Name() As String Implements IParamRangeDepend.Name
         Get
             Return Name
         End Get
