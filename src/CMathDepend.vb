@@ -79,12 +79,12 @@ Friend Class CMathDependVariables
 
     Private m_Parser As CZenvitecDependParser = Nothing
     Private m_Depends As CProcessDependList = Nothing
-    Private m_FindSource As List(Of String) = Nothing
+    Private m_SourceNames As List(Of String) = Nothing
 
     Public Sub New(ByVal aParser As CZenvitecDependParser)
         m_Parser = aParser
         m_Depends = New CProcessDependList
-        m_FindSource = New List(Of String)
+        m_SourceNames = New List(Of String)
     End Sub
     Public Sub New(ByVal aSourceNames As List(Of String), ByVal aDepends As CProcessDependList)
         ' With no depends, both lists stay Nothing and CreateFromSource returns Nothing;
@@ -92,7 +92,7 @@ Friend Class CMathDependVariables
         If aDepends Is Nothing Then Exit Sub
 
         m_Depends = aDepends
-        m_FindSource = aSourceNames
+        m_SourceNames = aSourceNames
         Dim index As Integer
         For index = 0 To aDepends.Count - 1
             Add(New CMathDependVariable(aSourceNames(index), aDepends(index)))
@@ -100,7 +100,7 @@ Friend Class CMathDependVariables
     End Sub
     Protected Overrides Function CreateFromSource(ByVal index As Integer) As CMathVariable
         If m_Depends Is Nothing OrElse index < 0 OrElse index >= m_Depends.Count Then Return Nothing
-        Return New CMathDependVariable(m_FindSource(index), m_Depends(index))
+        Return New CMathDependVariable(m_SourceNames(index), m_Depends(index))
     End Function
     Protected Overrides Function TryCreateVariable(ByVal name As String) As CMathVariable
         Return Nothing
@@ -112,16 +112,16 @@ Friend Class CMathDependVariables
         Dim index As Integer
         ' Exact, case-sensitive match, so a name used twice in one expression resolves to the
         ' same depend.
-        index = m_FindSource.FindIndex(Function(x) x = astrName)
+        index = m_SourceNames.FindIndex(Function(x) x = astrName)
         If index <> -1 Then Return index
 
         Dim depend As CProcessDepend = m_Parser.ParseProperty(String.Empty, astrName)
         If depend Is CInvalidDepend.Exemplar Then Return -1
-        ' The returned index is the position in both m_Depends and m_FindSource, so the two
+        ' The returned index is the position in both m_Depends and m_SourceNames, so the two
         ' lists must grow together; CreateFromSource reads both by that index.
         If Not m_Depends.Add(depend) Then Return -1
-        m_FindSource.Add(astrName)
-        Return m_FindSource.Count - 1
+        m_SourceNames.Add(astrName)
+        Return m_SourceNames.Count - 1
     End Function
     Public ReadOnly Property Depends() As CProcessDependList
         Get
@@ -130,7 +130,7 @@ Friend Class CMathDependVariables
     End Property
     Public ReadOnly Property SourceNames() As List(Of String)
         Get
-            Return m_FindSource
+            Return m_SourceNames
         End Get
     End Property
     ''' <summary>
@@ -139,7 +139,7 @@ Friend Class CMathDependVariables
     ''' </summary>
     Public Overrides Sub Clear()
         m_Depends = New CProcessDependList
-        m_FindSource = New List(Of String)
+        m_SourceNames = New List(Of String)
 
         MyBase.Clear()
     End Sub
@@ -212,11 +212,11 @@ Public Class CMathDepend
         ' Takes the text between the first "(" and the last ")", for example "(&1 + (&2 * 3))"
         ' gives "&1 + (&2 * 3)".
         If startIndex >= endIndex OrElse endIndex = -1 Then Return False
-        Dim astrExpression As String = astrRelation.Substring(startIndex + 1, endIndex - (startIndex + 1))
-        astrExpression = astrExpression.Trim
+        Dim strExpression As String = astrRelation.Substring(startIndex + 1, endIndex - (startIndex + 1))
+        strExpression = strExpression.Trim
 
         Try
-            m_MathFunction = aMathParser.Parse(aParser, astrExpression)
+            m_MathFunction = aMathParser.Parse(aParser, strExpression)
         Catch ex As CMathException
             aParser.Context.TraceError(aParam, astrProperty, ex.Expression)
             ' Pop the variable set here as well, or the stack stays one level too deep for
@@ -224,9 +224,9 @@ Public Class CMathDepend
             aMathParser.Done()
             Return False
         End Try
-        Dim depends As CMathDependVariables = aMathParser.Done
-        m_Depends = depends.Depends
-        m_SourceNames = depends.SourceNames
+        Dim mathVars As CMathDependVariables = aMathParser.Done
+        m_Depends = mathVars.Depends
+        m_SourceNames = mathVars.SourceNames
         Return True
     End Function
 
