@@ -291,13 +291,13 @@ Public Class CParamBitListClass
         Dim row As Integer
 
         Dim depend As CProcessDepend
-        Dim iCol As Integer
+        Dim iBit As Integer
         For row = 0 To m_DependTable.RowCount - 1
             depend = m_DependTable.GetDepend(row, m_ValueCol)
             rawValue = depend.Value
-            iCol = 0
-            If Not CType(rawValue, CVariantValue).GetConvertValue(iCol) = CVariantValue.eConvertValue.Unknown Then
-                If (iRawValue And (1L << iCol)) = 0 Then
+            iBit = 0
+            If Not CType(rawValue, CVariantValue).GetConvertValue(iBit) = CVariantValue.eConvertValue.Unknown Then
+                If (iRawValue And (1L << iBit)) = 0 Then
                     rawValue = usedValue
                 Else
                     rawValue = unusedValue
