@@ -12,7 +12,7 @@ Public Class CParamArgument
     ''' Sentinel meaning "no pending icon change"; IconIndex and Detach compare against it, so no
     ''' real icon index can use this value.
     ''' </summary>
-    Private Const INVALIDICON As Integer = CInt(-2)
+    Private Const INVALIDICON As Integer = -2
 
     ' ---------- internal data ----------
     Protected m_Parameter As CParameter = Nothing
