@@ -75,7 +75,7 @@ Public Class CParamArgument
     Public Overrides Function Detach(ByVal astrClient As String) As IFunctionNotify.ftEvent
         ' Writes each pending change into the parameter and reports Class for property changes,
         ' Value for a value change, combined with the base result.
-        Dim ftResult As IFunctionNotify.ftEvent = 0
+        Dim ftResult As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.none
         If m_DataSource <> -1 Then
             m_Parameter.ParameterSource = TDataSourceToParameterSource(m_DataSource)
             ftResult = IFunctionNotify.ftEvent.Class
